@@ -38,3 +38,7 @@ Public Class EmailMsg
     Public server_protocol As String = ""
 
 End Class
+
+Public Enum enumMsgStatus
+    [error]
+End Enum

@@ -567,7 +567,7 @@ Public Class Service
                                 strRes = _biz.GetGraphNormalData_ImproveCache(strSymbol, strInputSymbol, strInputSignSymbol, arrStr(3), strLine, strSubLine, strCategory, intpagenation, isShowGraph, isShowRecentSet_Recommand, isShowPriceSET, isShowAlbum, isShowCapital, isShowOptionGraph, Key, isShowBidOffer, showReadMoreInMoreSymbols, isShowOBSET, intAmountSet, strFeatureCode, showLineAnimationResponsive, bCheckDefaultMINDMeetingInForeFin, boolNeedReindex, boolShowTwin, show52Week, boolShowEPSGRate, intOpt, showOpenInterest, showSetMarketGraph, showFGraph, showMarketByPassTordano, skipswitchSymbol, isShowDefaultMINDMeetingInForeFin)
                                 If boolShowAvgVol5 Then
                                     If strRes.Trim() <> "" Then
-                                        strRes = strRes & strRes & "#" & CStr(boolCheckToDayIsTradingDay)
+                                        strRes = strRes & "#" & CStr(boolCheckToDayIsTradingDay)
                                     End If
                                 End If
                             End If

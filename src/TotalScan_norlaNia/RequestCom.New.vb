@@ -62,7 +62,7 @@ Partial Public Class RequestCommand
                         ' This builds a quoted list: rows A, B, C give 'A','B','C'. Aggregate
                         ' throws on an empty sequence, which is why the row count is checked
                         ' first.
-                        strSymbol = "'" + (From f In dt2 Select f("share").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                        strSymbol = "'" + (From f In dt2 Select share = f("share").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                     End If
                 End If
             End Using
@@ -129,7 +129,7 @@ Partial Public Class RequestCommand
                             Next
                             ' Rebuilt from the untrimmed symbol column, in share order, for the
                             ' next stage.
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                     objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_PRS_NAME, strQuery))
@@ -168,7 +168,7 @@ Partial Public Class RequestCommand
                             ' The next stage's IN list is built from every returned row, not just
                             ' those found in tt_list. With no rows it stays empty and all later
                             ' stages are skipped.
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -204,7 +204,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -240,7 +240,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -274,7 +274,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -308,7 +308,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -342,7 +342,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using
@@ -375,7 +375,7 @@ Partial Public Class RequestCommand
                                     End With
                                 End If
                             Next
-                            strSymbol = "'" + (From f In dt2 Select f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
+                            strSymbol = "'" + (From f In dt2 Select symbol = f("symbol").ToString()).Aggregate(Function(f1, f2) f1 + "','" + f2) + "'"
                         End If
                     End If
                 End Using

@@ -79,7 +79,7 @@ Partial Public Class RequestCommand
                     ' Aggregate throws on an empty sequence, so the Rows.Count check must stay in
                     ' front of it.
                     strStartSymbol = "'" & (From row As DataRow In dt
-                                            Select row.Item("share").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                                            Select share = row.Item("share").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
                 End If
             End Using
             sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_PRS_NAME, sql))
@@ -164,7 +164,7 @@ Partial Public Class RequestCommand
                         ' The next step receives only the symbols this query returned, in share
                         ' order.
                         strStartSymbol = "'" & (From row As DataRow In dt
-                               Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                               Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
 
                     End If
                     sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_PRS_NAME, sql))
@@ -206,7 +206,7 @@ Partial Public Class RequestCommand
                         ' Built from every returned row, including any symbol the ContainsKey
                         ' check skipped.
                         strStartSymbol = "'" & (From row As DataRow In dt
-                                                Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                                                Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
                     End If
                 End Using
                 sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_TECHNICAL_NAME, sql))
@@ -241,7 +241,7 @@ Partial Public Class RequestCommand
                             End If
                         Next
                         strStartSymbol = "'" & (From row As DataRow In dt
-                                                Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                                                Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
                     End If
                 End Using
                 sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_REFERENCE_NAME, sql))
@@ -279,7 +279,7 @@ Partial Public Class RequestCommand
                             End If
                         Next
                         strStartSymbol = "'" & (From row As DataRow In dt
-                            Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                            Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
 
                     End If
                 End Using
@@ -313,7 +313,7 @@ Partial Public Class RequestCommand
                             End If
                         Next
                         strStartSymbol = "'" & (From row As DataRow In dt
-                            Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                            Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
                     End If
                 End Using
                 sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_REFERENCE_NAME, sql))
@@ -346,7 +346,7 @@ Partial Public Class RequestCommand
                             End If
                         Next
                         strStartSymbol = "'" & (From row As DataRow In dt
-                            Select row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
+                            Select symbol = row.Item("symbol").ToString()).Aggregate(Function(i, j) i & "','" & j) & "'"
                     End If
                 End Using
                 sbAllSQL.Append(_biz.SQL_Log(strTotalScanDateTime, _biz.strDB_REFERENCE_NAME, sql))

@@ -373,7 +373,7 @@ Namespace solveRen
                                         For i As Integer = 0 To itemViewOrder.Orders.Count - 1
                                             Dim dt As DateTime
                                             Dim strsenddate As String
-                                            If DateTime.TryParseExact(itemViewOrder.Orders(i).SendDate, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, dt) Then
+                                            If DateTime.TryParseExact(itemViewOrder.Orders(i).SendDate, "yyyyMMdd", Nothing, System.Globalization.DateTimeStyles.None, dt) Then
                                                 strsenddate = dt.ToString("yyyy-MM-dd")
                                                 itemViewOrder.Orders(i).SendDate = strsenddate
                                             End If

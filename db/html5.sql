@@ -1,0 +1,5 @@
+CREATE TABLE tbl_trans_authentication (
+    user_id VARCHAR(100) NOT NULL,
+    session_web_id VARCHAR(200) NOT NULL,
+    PRIMARY KEY (user_id, session_web_id)
+);
