@@ -95,7 +95,19 @@ Public Class BizDLL
     End Function
 
     Public Function GetRequestInfo() As RequestInfoItem
-        Return New RequestInfoItem()
+        Dim item As New RequestInfoItem()
+        Dim request As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
+        item.url = request.Url.ToString()
+        item.ab_uri = request.Url.AbsoluteUri
+        item.scheme = request.Url.Scheme
+        item.remote_host = If(request.UserHostName, "")
+        item.remote_addr = If(request.UserHostAddress, "")
+        item.http_client_ip = If(request.ServerVariables("HTTP_CLIENT_IP"), item.remote_addr)
+        item.local_addr = If(request.ServerVariables("LOCAL_ADDR"), "")
+        item.user_agent = If(request.UserAgent, "")
+        item.server_protocol = If(request.ServerVariables("SERVER_PROTOCOL"), "")
+        item.is_secure_connection = request.IsSecureConnection.ToString()
+        Return item
     End Function
 
     Public Function Decode(ByVal strText As String) As String
