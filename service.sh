@@ -139,7 +139,7 @@ case "${1:-}" in
     start)
         start_all
         echo "Serving http://127.0.0.1:8080/Service.asmx (Ctrl-C stops it)"
-        while true; do sleep 3600 & wait $!; done
+        wait
         ;;
     test)
         start_all
