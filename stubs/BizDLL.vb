@@ -4,6 +4,7 @@
 ' Service.vb's Select Case calls answers, through Answer, a JSON text naming the member and the arguments it received.
 Imports System.IO
 Imports System.Runtime.CompilerServices
+Imports MySql.Data.MySqlClient
 
 Public Class BizDLL
 
@@ -123,7 +124,8 @@ Public Class BizDLL
     End Function
 
     Public Function GetDtDbFormat(ByVal row As DataRow, ByVal strColumn As String) As String
-        Return row(strColumn).ToString()
+        If row(strColumn) Is DBNull.Value Then Return ""
+        Return CDate(row(strColumn)).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Public Function GetMaxPreOpenTimePrsNew(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
@@ -143,11 +145,36 @@ Public Class BizDLL
     End Function
 
     Public Function GetSymbolTypeNew(ByVal strSymbol As String, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector) As SymbolTypes
+        strSymbol = If(strSymbol, "").Trim()
+        Select Case strSymbol.ToUpper()
+            Case "SET" : Return SymbolTypes.SymbolSETIndex
+            Case "SET50" : Return SymbolTypes.SymbolSET50Index
+            Case "SET100" : Return SymbolTypes.SymbolSET100Index
+            Case "MAI" : Return SymbolTypes.SymbolMAIIndex
+            Case "SSET" : Return SymbolTypes.SymbolsSETIndex
+            Case "SETWB" : Return SymbolTypes.SymbolSETWBIndex
+            Case "SETCLMV" : Return SymbolTypes.SymbolSETCLMVIndex
+            Case "SETHD" : Return SymbolTypes.SymbolSETHDIndex
+            Case "SETTHSI" : Return SymbolTypes.SymbolSETTHSIIndex
+        End Select
+        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
+            con.Open()
+            Using cmd As New MySqlCommand("select share from SU where share=@share and delist<>'D' limit 1;", con)
+                cmd.Parameters.AddWithValue("@share", strSymbol)
+                If cmd.ExecuteScalar() IsNot Nothing Then Return SymbolTypes.SymbolSET
+            End Using
+        End Using
         Return SymbolTypes.SymbolUnknown
     End Function
 
     Public Function GetSymbolTitle(ByVal strSymbol As String, ByVal symbolType As SymbolTypes, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector, ByVal conOther As Object, ParamArray flags() As Boolean) As String
-        Return ""
+        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
+            con.Open()
+            Using cmd As New MySqlCommand("select sharename from SU where share=@share limit 1;", con)
+                cmd.Parameters.AddWithValue("@share", If(strSymbol, "").Trim())
+                Return Convert.ToString(cmd.ExecuteScalar())
+            End Using
+        End Using
     End Function
 #End Region
 

@@ -1,0 +1,183 @@
+CREATE TABLE SC (
+    SysCtrlCode VARCHAR(10),
+    TimeStamp DATETIME
+);
+
+CREATE TABLE ref_sc (
+    marketstatus VARCHAR(10),
+    status_desc VARCHAR(200)
+);
+
+CREATE TABLE daily_price (
+    share VARCHAR(30),
+    symboltypeid INT,
+    timestamp DATE,
+    openprice DECIMAL(18,2),
+    high DECIMAL(18,2),
+    low DECIMAL(18,2),
+    closeprice DECIMAL(18,2),
+    volumetrade DECIMAL(20,0),
+    valuetrade DECIMAL(22,2)
+);
+
+CREATE TABLE SU (
+    secnum INT,
+    share VARCHAR(30),
+    sharename VARCHAR(200),
+    sharetype VARCHAR(10),
+    delist VARCHAR(2),
+    npg VARCHAR(2),
+    boardlot INT,
+    ceiling DECIMAL(18,2),
+    floor DECIMAL(18,2)
+);
+
+CREATE TABLE LE (
+    secnum INT,
+    share VARCHAR(30),
+    excprice DECIMAL(18,2),
+    priorcloseprice DECIMAL(18,2),
+    chg DECIMAL(18,2),
+    ceiling DECIMAL(18,2),
+    floor DECIMAL(18,2),
+    accvolume DECIMAL(20,0),
+    accvalue DECIMAL(22,2),
+    accbuyvol DECIMAL(20,0),
+    accsellvol DECIMAL(20,0),
+    avgvol5 DECIMAL(20,0),
+    avgval5 DECIMAL(22,2),
+    comp_vol DECIMAL(18,2)
+);
+
+CREATE TABLE IU (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE IU_MAI (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_set50 (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_set100 (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_sset (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_setwb (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_setclmv (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_sethd (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE is_setthsi (
+    timestamp DATETIME,
+    realindex DECIMAL(18,2),
+    highestindex DECIMAL(18,2),
+    lowestindex DECIMAL(18,2),
+    indexchange DECIMAL(18,2),
+    totvalue DECIMAL(22,2),
+    totshare DECIMAL(20,0),
+    advances INT,
+    declines INT,
+    nochg INT
+);
+
+CREATE TABLE m1_price (
+    share VARCHAR(30),
+    symboltypeid INT,
+    timestamp DATETIME,
+    closeprice DECIMAL(18,2),
+    volumetrade DECIMAL(20,0)
+);
+
+CREATE TABLE tbl_trans_accumulate_nvdr (
+    symbol VARCHAR(30),
+    period INT,
+    timestamp DATETIME,
+    closeprice_before DECIMAL(18,2),
+    summary_acc_nvdr DECIMAL(22,2)
+);
