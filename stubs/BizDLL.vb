@@ -126,8 +126,12 @@ Public Class BizDLL
         Return row(strColumn).ToString()
     End Function
 
+    ''' <summary>The day's latest pre-open time (SysCtrlCode P in SC) as yyyy-MM-dd HH:mm:ss, or "" when there is none.</summary>
     Public Function GetMaxPreOpenTimePrsNew(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return ""
+        Using dt As DataTable = conPRS.ExecuteToDataTable(strDB_PRS_NAME, "select max(TimeStamp) as pre_open_time from SC where SysCtrlCode='P' and TimeStamp>=curdate();")
+            If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse IsDBNull(dt.Rows(0)("pre_open_time")) Then Return ""
+            Return CDate(dt.Rows(0)("pre_open_time")).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        End Using
     End Function
 
     Public Function GetStartSymbolFromSU_ExDW(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
