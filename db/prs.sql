@@ -29,7 +29,8 @@ CREATE TABLE SU (
     npg VARCHAR(2),
     boardlot INT,
     ceiling DECIMAL(18,2),
-    floor DECIMAL(18,2)
+    floor DECIMAL(18,2),
+    ipoprice DECIMAL(18,2)
 );
 
 CREATE TABLE LE (
@@ -46,7 +47,11 @@ CREATE TABLE LE (
     accsellvol DECIMAL(20,0),
     avgvol5 DECIMAL(20,0),
     avgval5 DECIMAL(22,2),
-    comp_vol DECIMAL(18,2)
+    comp_vol DECIMAL(18,2),
+    avgprice DECIMAL(18,2),
+    percentchange DECIMAL(18,2),
+    highestprice DECIMAL(18,2),
+    lowerestprice DECIMAL(18,2)
 );
 
 CREATE TABLE IU (
@@ -180,4 +185,34 @@ CREATE TABLE tbl_trans_accumulate_nvdr (
     timestamp DATETIME,
     closeprice_before DECIMAL(18,2),
     summary_acc_nvdr DECIMAL(22,2)
+);
+
+CREATE TABLE TP (
+    secnum INT,
+    bid1 DECIMAL(18,2),
+    bid2 DECIMAL(18,2),
+    bid3 DECIMAL(18,2),
+    bid4 DECIMAL(18,2),
+    bid5 DECIMAL(18,2),
+    bidvol1 BIGINT,
+    bidvol2 BIGINT,
+    bidvol3 BIGINT,
+    bidvol4 BIGINT,
+    bidvol5 BIGINT,
+    off1 DECIMAL(18,2),
+    off2 DECIMAL(18,2),
+    off3 DECIMAL(18,2),
+    off4 DECIMAL(18,2),
+    off5 DECIMAL(18,2),
+    offvol1 BIGINT,
+    offvol2 BIGINT,
+    offvol3 BIGINT,
+    offvol4 BIGINT,
+    offvol5 BIGINT
+);
+
+CREATE TABLE PO (
+    secnum INT,
+    POPrice DECIMAL(18,2),
+    LastUpdated DATETIME
 );
