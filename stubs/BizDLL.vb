@@ -130,16 +130,58 @@ Public Class BizDLL
         Return ""
     End Function
 
+    ' The three GetStartSymbolFromSU_* members answer the shares they find in SU as the quoted list the scans paste
+    ' into in(...): 'AAA','BBB' ('' when there is none).
+    ' Listed shares, leaving out derivative warrants and their types as market.vb's excludeDW does.
     Public Function GetStartSymbolFromSU_ExDW(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return ""
+        Dim shares As New List(Of String)
+        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
+            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where delist<>@delist and npg=@npg and sharetype<>@v and sharetype<>@dwc and sharetype<>@dwp order by share", con)
+            cmd.Parameters.AddWithValue("@delist", "D")
+            cmd.Parameters.AddWithValue("@npg", "")
+            cmd.Parameters.AddWithValue("@v", "V")
+            cmd.Parameters.AddWithValue("@dwc", "DWC")
+            cmd.Parameters.AddWithValue("@dwp", "DWP")
+            con.Open()
+            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    shares.Add(reader.GetString(0))
+                End While
+            End Using
+        End Using
+        Return "'" & String.Join("','", shares) & "'"
     End Function
 
+    ' Members of the SET50 index: SU.set50 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET50(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return ""
+        Dim shares As New List(Of String)
+        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
+            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where set50=@member order by share", con)
+            cmd.Parameters.AddWithValue("@member", 1)
+            con.Open()
+            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    shares.Add(reader.GetString(0))
+                End While
+            End Using
+        End Using
+        Return "'" & String.Join("','", shares) & "'"
     End Function
 
+    ' Members of the SET100 index: SU.set100 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET100(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return ""
+        Dim shares As New List(Of String)
+        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
+            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where set100=@member order by share", con)
+            cmd.Parameters.AddWithValue("@member", 1)
+            con.Open()
+            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    shares.Add(reader.GetString(0))
+                End While
+            End Using
+        End Using
+        Return "'" & String.Join("','", shares) & "'"
     End Function
 
     Public Function GetSymbolTypeNew(ByVal strSymbol As String, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector) As SymbolTypes

@@ -9,8 +9,8 @@ Partial Public Class RequestCommand
 
 
     Public Sub RemoveNonDuplicateKeys(Of TKey, top_dca)(ByRef dict1 As Dictionary(Of TKey, top_dca), ByRef dict2 As Dictionary(Of TKey, String))
-        ' Trimming only happens when the counts differ; with equal counts both dictionaries are
-        ' left untouched.
+        ' Trimming only happens when the counts differ; dict2 is cleared either way, so the next
+        ' stage starts with an empty key list.
         If dict1.Count <> dict2.Count Then
             ' Keys are gathered first because removing from dict1 while enumerating its Keys would
             ' throw.
@@ -24,8 +24,8 @@ Partial Public Class RequestCommand
             For Each key In keys
                 dict1.Remove(key)
             Next
-            dict2.Clear()
         End If
+        dict2.Clear()
     End Sub
 
     Public Function GetMaxTimstampTechnical(ByVal contech As OnlineAsset.Libraries.Database.MySQLConnector) As String
