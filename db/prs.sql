@@ -20,6 +20,8 @@ CREATE TABLE daily_price (
     valuetrade DECIMAL(22,2)
 );
 
+-- set50 and set100 hold index membership: 1 when the share is a member of the SET50 or SET100 index, else 0.
+-- GetStartSymbolFromSU_SET50 and GetStartSymbolFromSU_SET100 (stubs/BizDLL.vb) start their lists from them.
 CREATE TABLE SU (
     secnum INT,
     share VARCHAR(30),
@@ -30,7 +32,9 @@ CREATE TABLE SU (
     boardlot INT,
     ceiling DECIMAL(18,2),
     floor DECIMAL(18,2),
-    ipoprice DECIMAL(18,2)
+    ipoprice DECIMAL(18,2),
+    set50 INT,
+    set100 INT
 );
 
 CREATE TABLE LE (

@@ -15,3 +15,10 @@ CREATE TABLE D_Set50 (
     no_sec_nochange INT,
     no_sec_decline INT
 );
+
+CREATE TABLE d_stat (
+    sec_name VARCHAR(20) NOT NULL,
+    date DATE NOT NULL,
+    pe DECIMAL(18,4),
+    dividend_yield DECIMAL(18,4)
+);
