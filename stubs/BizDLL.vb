@@ -91,6 +91,23 @@ Public Class BizDLL
 #End Region
 
 #Region "Members that this repository's own logic needs"
+    ''' <summary>The first column of a query on the PRS database of a connector's host, its values given as @p0, @p1 ...</summary>
+    Private Function QueryColumn(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal strSql As String, ParamArray values() As Object) As List(Of String)
+        Dim column As New List(Of String)
+        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME), cmd As New MySqlCommand(strSql, con)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            con.Open()
+            Using reader As MySqlDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    column.Add(Convert.ToString(reader(0)))
+                End While
+            End Using
+        End Using
+        Return column
+    End Function
+
     Public Function CheckToDayIsTradingDay() As Boolean
         Return DateTime.Today.DayOfWeek <> DayOfWeek.Saturday AndAlso DateTime.Today.DayOfWeek <> DayOfWeek.Sunday
     End Function
@@ -140,54 +157,17 @@ Public Class BizDLL
     ' into in(...): 'AAA','BBB' ('' when there is none).
     ' Listed shares, leaving out derivative warrants and their types as market.vb's excludeDW does.
     Public Function GetStartSymbolFromSU_ExDW(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Dim shares As New List(Of String)
-        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
-            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where delist<>@delist and npg=@npg and sharetype<>@v and sharetype<>@dwc and sharetype<>@dwp order by share", con)
-            cmd.Parameters.AddWithValue("@delist", "D")
-            cmd.Parameters.AddWithValue("@npg", "")
-            cmd.Parameters.AddWithValue("@v", "V")
-            cmd.Parameters.AddWithValue("@dwc", "DWC")
-            cmd.Parameters.AddWithValue("@dwp", "DWP")
-            con.Open()
-            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
-                While reader.Read()
-                    shares.Add(reader.GetString(0))
-                End While
-            End Using
-        End Using
-        Return "'" & String.Join("','", shares) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where delist<>@p0 and npg=@p1 and sharetype<>@p2 and sharetype<>@p3 and sharetype<>@p4 order by share", "D", "", "V", "DWC", "DWP")) & "'"
     End Function
 
     ' Members of the SET50 index: SU.set50 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET50(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Dim shares As New List(Of String)
-        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
-            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where set50=@member order by share", con)
-            cmd.Parameters.AddWithValue("@member", 1)
-            con.Open()
-            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
-                While reader.Read()
-                    shares.Add(reader.GetString(0))
-                End While
-            End Using
-        End Using
-        Return "'" & String.Join("','", shares) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where set50=@p0 order by share", 1)) & "'"
     End Function
 
     ' Members of the SET100 index: SU.set100 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET100(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Dim shares As New List(Of String)
-        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
-            Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("select share from SU where set100=@member order by share", con)
-            cmd.Parameters.AddWithValue("@member", 1)
-            con.Open()
-            Using reader As MySql.Data.MySqlClient.MySqlDataReader = cmd.ExecuteReader()
-                While reader.Read()
-                    shares.Add(reader.GetString(0))
-                End While
-            End Using
-        End Using
-        Return "'" & String.Join("','", shares) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where set100=@p0 order by share", 1)) & "'"
     End Function
 
     Public Function GetSymbolTypeNew(ByVal strSymbol As String, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector) As SymbolTypes
@@ -203,24 +183,12 @@ Public Class BizDLL
             Case "SETHD" : Return SymbolTypes.SymbolSETHDIndex
             Case "SETTHSI" : Return SymbolTypes.SymbolSETTHSIIndex
         End Select
-        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
-            con.Open()
-            Using cmd As New MySqlCommand("select share from SU where share=@share and delist<>'D' limit 1;", con)
-                cmd.Parameters.AddWithValue("@share", strSymbol)
-                If cmd.ExecuteScalar() IsNot Nothing Then Return SymbolTypes.SymbolSET
-            End Using
-        End Using
+        If QueryColumn(conPRS, "select share from SU where share=@p0 and delist<>'D' limit 1;", strSymbol).Count > 0 Then Return SymbolTypes.SymbolSET
         Return SymbolTypes.SymbolUnknown
     End Function
 
     Public Function GetSymbolTitle(ByVal strSymbol As String, ByVal symbolType As SymbolTypes, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector, ByVal conOther As Object, ParamArray flags() As Boolean) As String
-        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME)
-            con.Open()
-            Using cmd As New MySqlCommand("select sharename from SU where share=@share limit 1;", con)
-                cmd.Parameters.AddWithValue("@share", If(strSymbol, "").Trim())
-                Return Convert.ToString(cmd.ExecuteScalar())
-            End Using
-        End Using
+        Return If(QueryColumn(conPRS, "select sharename from SU where share=@p0 limit 1;", If(strSymbol, "").Trim()).FirstOrDefault(), "")
     End Function
 #End Region
 
