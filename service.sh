@@ -78,6 +78,9 @@ start_db() {
     for f in db/*.sql; do
         mariadb --socket="$d/mysqld.sock" -uroot "$(basename "$f" .sql)" < "$f"
     done
+    # Broker 99 trades through the stand-in stubs/TradeServer, at the address of TradeAPICenterURL in src/web.config.
+    local trade_url; trade_url=$(sed -n -E 's#.*key="TradeAPICenterURL" value="(https?://[^/"]+/).*#\1#p' src/web.config)
+    mariadb --socket="$d/mysqld.sock" -uroot html5 -e "INSERT INTO tbl_trans_efintrade_type (group_id, broker_id_set, broker_id_efintrade, url_path) VALUES ('2', '99', '99', '$trade_url');"
 }
 
 start_standins() {

@@ -3,3 +3,16 @@ CREATE TABLE tbl_trans_authentication (
     session_web_id VARCHAR(200) NOT NULL,
     PRIMARY KEY (user_id, session_web_id)
 );
+
+CREATE TABLE tbl_trans_efintrade_type (
+    group_id VARCHAR(10) NOT NULL,
+    broker_id_set VARCHAR(20) NOT NULL,
+    broker_id_efintrade VARCHAR(20) NOT NULL,
+    url_path VARCHAR(500) NOT NULL
+);
+
+CREATE TABLE norlania_buy_sell_permission (
+    tordano_broker_id VARCHAR(20) NOT NULL,
+    send_order_ios VARCHAR(1) NOT NULL,
+    send_order_android VARCHAR(1) NOT NULL
+);

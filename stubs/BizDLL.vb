@@ -118,8 +118,17 @@ Public Class BizDLL
         Return strText
     End Function
 
+    ' The trade-API centre's id of a broker that has no group 2 row: its broker_id_efintrade in any other group of
+    ' tbl_trans_efintrade_type, else the broker id itself.
     Public Function GetBrokerIdForSTI(ByVal strBrokerId As String) As String
-        Return strBrokerId
+        Using con As New MySql.Data.MySqlClient.MySqlConnection("Server=" & strDB_HTML5_IP & ";Uid=" & strUsername & ";Pwd=" & strPassword & ";Database=" & strDB_HTML5_NAME)
+            con.Open()
+            Using cmd As New MySql.Data.MySqlClient.MySqlCommand("select broker_id_efintrade from tbl_trans_efintrade_type where broker_id_set=@broker_id and broker_id_efintrade<>'' limit 1", con)
+                cmd.Parameters.AddWithValue("@broker_id", strBrokerId)
+                Dim value As Object = cmd.ExecuteScalar()
+                Return If(value Is Nothing, strBrokerId, value.ToString())
+            End Using
+        End Using
     End Function
 
     Public Function GetDtDbFormat(ByVal row As DataRow, ByVal strColumn As String) As String

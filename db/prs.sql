@@ -1,0 +1,4 @@
+CREATE TABLE SC (
+    SysCtrlCode VARCHAR(10) NOT NULL,
+    TimeStamp DATETIME NOT NULL
+);
