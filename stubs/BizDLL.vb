@@ -91,10 +91,10 @@ Public Class BizDLL
 #End Region
 
 #Region "Members that this repository's own logic needs"
-    ''' <summary>The first column of a query on the PRS database of a connector's host, its values given as @p0, @p1 ...</summary>
-    Private Function QueryColumn(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal strSql As String, ParamArray values() As Object) As List(Of String)
+    ''' <summary>The first column of a query on a database, its values given as @p0, @p1 ...</summary>
+    Private Function QueryColumn(ByVal strHost As String, ByVal strDbName As String, ByVal strSql As String, ParamArray values() As Object) As List(Of String)
         Dim column As New List(Of String)
-        Using con As New MySqlConnection("Server=" & conPRS.Host & ";Uid=" & conPRS.Username & ";Pwd=" & conPRS.Password & ";Database=" & strDB_PRS_NAME), cmd As New MySqlCommand(strSql, con)
+        Using con As New MySqlConnection("Server=" & strHost & ";Uid=" & strUsername & ";Pwd=" & strPassword & ";Database=" & strDbName), cmd As New MySqlCommand(strSql, con)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
@@ -136,8 +136,10 @@ Public Class BizDLL
         Return strText
     End Function
 
+    ' The trade-API centre's id of a broker that has no group 2 row: its broker_id_efintrade in any other group of
+    ' tbl_trans_efintrade_type, else the broker id itself.
     Public Function GetBrokerIdForSTI(ByVal strBrokerId As String) As String
-        Return strBrokerId
+        Return If(QueryColumn(strDB_HTML5_IP, strDB_HTML5_NAME, "select broker_id_efintrade from tbl_trans_efintrade_type where broker_id_set=@p0 and broker_id_efintrade<>'' limit 1", strBrokerId).FirstOrDefault(), strBrokerId)
     End Function
 
     Public Function GetDtDbFormat(ByVal row As DataRow, ByVal strColumn As String) As String
@@ -157,17 +159,17 @@ Public Class BizDLL
     ' into in(...): 'AAA','BBB' ('' when there is none).
     ' Listed shares, leaving out derivative warrants and their types as market.vb's excludeDW does.
     Public Function GetStartSymbolFromSU_ExDW(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where delist<>@p0 and npg=@p1 and sharetype<>@p2 and sharetype<>@p3 and sharetype<>@p4 order by share", "D", "", "V", "DWC", "DWP")) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS.Host, strDB_PRS_NAME, "select share from SU where delist<>@p0 and npg=@p1 and sharetype<>@p2 and sharetype<>@p3 and sharetype<>@p4 order by share", "D", "", "V", "DWC", "DWP")) & "'"
     End Function
 
     ' Members of the SET50 index: SU.set50 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET50(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where set50=@p0 order by share", 1)) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS.Host, strDB_PRS_NAME, "select share from SU where set50=@p0 order by share", 1)) & "'"
     End Function
 
     ' Members of the SET100 index: SU.set100 = 1 (db/prs.sql).
     Public Function GetStartSymbolFromSU_SET100(ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector) As String
-        Return "'" & String.Join("','", QueryColumn(conPRS, "select share from SU where set100=@p0 order by share", 1)) & "'"
+        Return "'" & String.Join("','", QueryColumn(conPRS.Host, strDB_PRS_NAME, "select share from SU where set100=@p0 order by share", 1)) & "'"
     End Function
 
     Public Function GetSymbolTypeNew(ByVal strSymbol As String, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector) As SymbolTypes
@@ -183,12 +185,12 @@ Public Class BizDLL
             Case "SETHD" : Return SymbolTypes.SymbolSETHDIndex
             Case "SETTHSI" : Return SymbolTypes.SymbolSETTHSIIndex
         End Select
-        If QueryColumn(conPRS, "select share from SU where share=@p0 and delist<>'D' limit 1;", strSymbol).Count > 0 Then Return SymbolTypes.SymbolSET
+        If QueryColumn(conPRS.Host, strDB_PRS_NAME, "select share from SU where share=@p0 and delist<>'D' limit 1;", strSymbol).Count > 0 Then Return SymbolTypes.SymbolSET
         Return SymbolTypes.SymbolUnknown
     End Function
 
     Public Function GetSymbolTitle(ByVal strSymbol As String, ByVal symbolType As SymbolTypes, ByVal conPRS As TorneRel.Libraries.Database.MySQLConnector, ByVal conTFEX As TorneRel.Libraries.Database.MySQLConnector, ByVal conOther As Object, ParamArray flags() As Boolean) As String
-        Return If(QueryColumn(conPRS, "select sharename from SU where share=@p0 limit 1;", If(strSymbol, "").Trim()).FirstOrDefault(), "")
+        Return If(QueryColumn(conPRS.Host, strDB_PRS_NAME, "select sharename from SU where share=@p0 limit 1;", If(strSymbol, "").Trim()).FirstOrDefault(), "")
     End Function
 #End Region
 
