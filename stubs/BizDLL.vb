@@ -136,10 +136,10 @@ Public Class BizDLL
         Return strText
     End Function
 
-    ' The trade-API centre's id of a broker that has no group 2 row: its broker_id_efintrade in any other group of
-    ' tbl_trans_efintrade_type, else the broker id itself.
+    ' The trade-API centre's id of a broker: its broker_id_efintrade in tbl_trans_efintrade_type, the group 2 row's
+    ' first, else the broker id itself.
     Public Function GetBrokerIdForSTI(ByVal strBrokerId As String) As String
-        Return If(QueryColumn(strDB_HTML5_IP, strDB_HTML5_NAME, "select broker_id_efintrade from tbl_trans_efintrade_type where broker_id_set=@p0 and broker_id_efintrade<>'' limit 1", strBrokerId).FirstOrDefault(), strBrokerId)
+        Return If(QueryColumn(strDB_HTML5_IP, strDB_HTML5_NAME, "select broker_id_efintrade from tbl_trans_efintrade_type where broker_id_set=@p0 and broker_id_efintrade<>'' order by group_id<>'2' limit 1", strBrokerId).FirstOrDefault(), strBrokerId)
     End Function
 
     Public Function GetDtDbFormat(ByVal row As DataRow, ByVal strColumn As String) As String

@@ -101,26 +101,7 @@ Namespace solveRen
                         'request url
                         If pObj.client_version <> "" Then
 
-                            Dim str_BrokerId As String = ""
-                            Dim tmpBrokerId As String = ""
-                            Dim isFoundMap As Boolean = False
-                            tmpBrokerId = "select broker_id_efintrade, url_path from tbl_trans_efintrade_type where group_id='2' and broker_id_set='" & pObj.broker_id.Replace("\", "\\").Replace("'", "''") & "';"
-
-                            Using MySQLConn2 As New OnlineAsset.Libraries.Database.MySQLConnector(Me.strDB_USERNAME, Me.strDB_PASSWORD, Me.strDB_HTML5_IP)
-                                Using dt2 As DataTable = MySQLConn2.ExecuteToDataTable(Me.strDB_HTML5_NAME, tmpBrokerId)
-                                    If (dt2 IsNot Nothing AndAlso dt2.Rows.Count > 0) Then
-                                        For Each dr2 As DataRow In dt2.Rows
-                                            isFoundMap = True
-                                            str_BrokerId = dr2("broker_id_efintrade").ToString
-                                            Exit For
-                                        Next
-                                    End If
-                                End Using
-                            End Using
-
-                            If isFoundMap = False Then
-                                str_BrokerId = _biz.GetBrokerIdForSTI(pObj.broker_id)
-                            End If
+                            Dim str_BrokerId As String = _biz.GetBrokerIdForSTI(pObj.broker_id)
 
                             Try
                                 If _biz.TradeAPICenterURL <> "" Then
