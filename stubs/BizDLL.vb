@@ -94,11 +94,10 @@ Public Class BizDLL
     ''' <summary>The first column of a query on a database, its values given as @p0, @p1 ...</summary>
     Private Function QueryColumn(ByVal strHost As String, ByVal strDbName As String, ByVal strSql As String, ParamArray values() As Object) As List(Of String)
         Dim column As New List(Of String)
-        Using con As New MySqlConnection("Server=" & strHost & ";Uid=" & strUsername & ";Pwd=" & strPassword & ";Database=" & strDbName), cmd As New MySqlCommand(strSql, con)
+        Using con As MySqlConnection = New TorneRel.Libraries.Database.MySQLConnector(strUsername, strPassword, strHost).Open(strDbName), cmd As New MySqlCommand(strSql, con)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
-            con.Open()
             Using reader As MySqlDataReader = cmd.ExecuteReader()
                 While reader.Read()
                     column.Add(Convert.ToString(reader(0)))

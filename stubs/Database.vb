@@ -17,7 +17,7 @@ Namespace TorneRel.Libraries.Database
             Host = strHost
         End Sub
 
-        Private Function Open(ByVal strDbName As String) As MySqlConnection
+        Friend Function Open(ByVal strDbName As String) As MySqlConnection
             Dim con As New MySqlConnection("Server=" & Host & ";Uid=" & Username & ";Pwd=" & Password & ";Database=" & strDbName & ";Allow User Variables=True")
             con.Open()
             Return con
