@@ -315,13 +315,24 @@ Public Class Market
                                         Select Case getDataSymbolType
                                             Case BizDLL.SymbolTypes.SymbolSET, BizDLL.SymbolTypes.SymbolSETIndex, BizDLL.SymbolTypes.SymbolSET50Index, BizDLL.SymbolTypes.SymbolSET100Index, BizDLL.SymbolTypes.SymbolMAIIndex, BizDLL.SymbolTypes.SymbolSETHDIndex, BizDLL.SymbolTypes.SymbolsSETIndex, BizDLL.SymbolTypes.SymbolSETCLMVIndex, BizDLL.SymbolTypes.SymbolSETTHSIIndex, BizDLL.SymbolTypes.SymbolSETWBIndex
                                                 dataSymbol = New Data_Chart.GetChartDataForMarketSetDataSymbol
-                                                ' Only the chart lists, the break flag and the two
-                                                ' periods are reset per symbol. Prices, totals,
-                                                ' breadth counts, dblPChg, strLastTradingDate,
-                                                ' getOpenToday and the session flags are declared
-                                                ' for the whole request. A symbol whose queries
-                                                ' return no row keeps the values left by the
-                                                ' previous symbol.
+                                                ' The chart lists, the break flag, the two periods,
+                                                ' prices, totals, change and breadth counts are reset
+                                                ' per symbol, so a symbol whose queries return no row
+                                                ' reports zero. strLastTradingDate, getOpenToday and
+                                                ' the session flags are declared for the whole
+                                                ' request.
+                                                dblPrevall = 0
+                                                dblOpen = 0
+                                                dblHigh = 0
+                                                dblLow = 0
+                                                dblLast = 0
+                                                dblAccVal = 0
+                                                dblAccVol = 0
+                                                dblChg = 0
+                                                dblPChg = 0
+                                                no_chg_number = 0
+                                                up_number = 0
+                                                down_number = 0
                                                 getDataClosePrice5MDic.Clear()
                                                 getDataClosePrice5M.Clear()
                                                 getDataVol5MDic.Clear()
@@ -664,8 +675,8 @@ Public Class Market
                                                     Case BizDLL.SymbolTypes.SymbolSET
                                                         intSymbolTypeId = 0
                                                         getindextable = ""
-                                                        ' Stocks have no index table, so breadth stays as it
-                                                        ' was. The LE totals read here are replaced by the
+                                                        ' Stocks have no index table, so breadth stays at
+                                                        ' zero. The LE totals read here are replaced by the
                                                         ' daily row below when that row has them.
                                                         strSql = "select s.secnum, l.accvolume, l.accvalue "
                                                         strSql &= "from SU s left join LE l on(s.secnum=l.secnum) "
@@ -922,8 +933,7 @@ Public Class Market
                                                 With dataSymbol
                                                     ' Example: last 1610 and prev 1600 give chg 10 and
                                                     ' pchg 0.625, shown as 0.63. pchg is computed only
-                                                    ' for a nonzero change, so a zero change keeps the
-                                                    ' value left by the previous symbol.
+                                                    ' for a nonzero change, so a zero change gives 0.
                                                     dblChg = dblLast - dblPrevall
                                                     If (dblChg <> 0) Then
                                                         dblPChg = dblChg * 100 / dblPrevall

@@ -102,6 +102,26 @@ Public Class MarketTests
     End Sub
 
     <Fact>
+    Public Sub EachSymbolOfAListAnswersAsWhenAskedAlone()
+        ' An index, then a share with no price rows of its own, then a share whose change is 0.
+        AddSession(Today)
+        Sql("prs", "INSERT INTO IU (timestamp, realindex, highestindex, lowestindex, indexchange, totvalue, totshare, advances, declines, nochg) VALUES " &
+            "(@p0, 1402, 1402, 1402, 2, 100, 1000, 10, 20, 30), (@p1, 1395.5, 1403, 1395, -4.5, 300, 5000, 40, 50, 60)", Today.AddHours(10).AddMinutes(2), Today.AddHours(10).AddMinutes(11))
+        Sql("prs", "INSERT INTO SU (secnum, share, sharename, sharetype, delist, npg, boardlot) VALUES (40, 'NEWCO', 'New Co', 'S', '', '', 100), (41, 'KBANK', 'Kasikornbank', 'S', '', '', 100)")
+        Sql("prs", "INSERT INTO LE (secnum, share, accvolume, accvalue) VALUES (40, 'NEWCO', 0, 0), (41, 'KBANK', 0, 0)")
+        AddDaily("KBANK", 0, Yesterday, 149, 151, 148, 150, 1000, 150000)
+        AddDaily("KBANK", 0, Today, 150, 152, 149, 150, 2000, 300000)
+        Dim param As String = "{""pullhtml01"":true,""pullhtml02"":false,""pullhtml03"":false,""islogin"":true,""symbol"":"""
+
+        Dim together As JToken = Market(param & "SET,False:NEWCO,False:KBANK,False""}")("data")("chart_data")("symbols")
+        Assert.Equal(-0.32, CDbl(together(0)("pchg")))
+        For Each i As Integer In {0, 1, 2}
+            Dim alone As JToken = Market(param & together(i)("symbol").ToString() & ",False""}")("data")("chart_data")("symbols")(0)
+            Assert.Equal(alone.ToString(), together(i).ToString())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SymbolNeitherIndexNorListedShareGetsNoChart()
         Sql("prs", "INSERT INTO SU (secnum, share, sharename, sharetype, delist, npg, boardlot) VALUES (13, 'OLD', 'Old PCL', 'S', 'D', '', 100)")
         Dim answer As JObject = Market("{""pullhtml01"":true,""pullhtml02"":false,""pullhtml03"":false,""symbol"":""XYZ,True:OLD,True""}")
