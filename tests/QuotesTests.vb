@@ -43,6 +43,10 @@ Public Class QuotesTests
         Assert.Equal(8, data("range").Count())
         Assert.Equal({"10.00"}, data("range").Where(Function(r) r.Value(Of Boolean)("active")).Select(Function(r) r.Value(Of String)("min")))
         Assert.Equal("0.10", data("current").Value(Of String)("spread"))
+
+        ' A share with no LE row yet is answered from SU alone.
+        Sql("prs", "INSERT INTO SU (share, secnum, sharename, ipoprice, ceiling, floor, boardlot, delist, npg) VALUES ('QTC', 3, 'QTC PCL', 10, 13, 7, 100, '', '')")
+        Assert.Equal("0.00", SpreadPrice("QTC").Value(Of String)("last"))
     End Sub
 
     <Fact>

@@ -146,6 +146,10 @@ Public Class TradingTests
         Assert.True(CBool(confirm("status")), CStr(confirm("msg")))
         Assert.Equal(2, confirm("data")("CustomerConfirmSummary").Count())
         Assert.Equal("-6209.96", CStr(confirm("data")("NetPaid_Recieved")))
+
+        ' The broker's own address is used, whatever address the request names.
+        Dim elsewhere As JObject = Send("HTML118", New With {.broker_id = Broker, .account = CStr(login("Account")(0)("Account")), .authen_key = key, .WebOrderApi = "http://127.0.0.1:9/"})
+        Assert.True(CBool(elsewhere("status")), CStr(elsewhere("msg")))
     End Sub
 
     <Fact>

@@ -95,7 +95,7 @@ Namespace solveRen
                         End If
 
                         If strUseSecurityProtocalRequest = "Y" Then
-                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Ssl3 Or Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls12
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
                         End If
 
                         'request url
@@ -322,14 +322,10 @@ EndProcess:
                         End If
 
                         If strUseSecurityProtocalRequest = "Y" Then
-                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Ssl3 Or Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls12
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
                         End If
 
-                        If pObj.WebOrderApi <> "" Then
-                            url_api = pObj.WebOrderApi
-                        Else
-                            url_api = Get_API_URL(pObj.broker_id)
-                        End If
+                        url_api = Get_API_URL(pObj.broker_id)
 
                         Dim oParam As New ViewCustomerCreditByStockParam
                         With oParam
@@ -457,14 +453,10 @@ EndProcess:
                         End If
 
                         If strUseSecurityProtocalRequest = "Y" Then
-                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Ssl3 Or Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls12
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
                         End If
 
-                        If pObj.WebOrderApi <> "" Then
-                            url_api = pObj.WebOrderApi
-                        Else
-                            url_api = Get_API_URL(pObj.broker_id)
-                        End If
+                        url_api = Get_API_URL(pObj.broker_id)
 
                         Dim oParam As New ViewOrderByOrderNoParam
                         With oParam

@@ -108,7 +108,9 @@ Partial Public Class RequestCommand
                         End If
                     End Using
 
-                    HttpContext.Current.Cache.Insert(strSendOrderCacheName, dicCacheSendOrder, Nothing, DateTime.Now.AddMinutes(intCacheExpireTime), System.Web.Caching.Cache.NoSlidingExpiration)
+                    If dicCacheSendOrder IsNot Nothing Then
+                        HttpContext.Current.Cache.Insert(strSendOrderCacheName, dicCacheSendOrder, Nothing, DateTime.Now.AddMinutes(intCacheExpireTime), System.Web.Caching.Cache.NoSlidingExpiration)
+                    End If
                 End Using
 
             End If
@@ -359,7 +361,7 @@ Partial Public Class RequestCommand
             End Select
 
             If strSecurityProtocal = "Y" Then
-                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Ssl3
+                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
             End If
 
             Dim strWebSvcURL As String = Get_API_URL(oParam.broker_id)
@@ -467,6 +469,8 @@ Partial Public Class RequestCommand
                     End If
 
                 Catch ex As Exception
+                    _biz.DetectErrorMsg(ex, System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message)
+                    rtn.msg = "ERROR : " & System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message
                     resultErr = JsonConvert.DeserializeObject(Of BuySellResultMSG)(restResponse.Content)
                     If resultErr IsNot Nothing AndAlso resultErr.Message IsNot Nothing Then
                         rtn.msg = resultErr.Message

@@ -93,7 +93,9 @@ Namespace solveRen
                                         Next
                                     End If
                                 End Using
-                                HttpContext.Current.Cache.Insert(strCacheName, dicAllStockUsed, Nothing, DateTime.Now.AddMinutes(dbCacheTime), TimeSpan.Zero)
+                                If dicAllStockUsed IsNot Nothing Then
+                                    HttpContext.Current.Cache.Insert(strCacheName, dicAllStockUsed, Nothing, DateTime.Now.AddMinutes(dbCacheTime), TimeSpan.Zero)
+                                End If
                             End Using
                         End If
                         If dicAllStockUsed IsNot Nothing AndAlso dicAllStockUsed.ContainsKey(objMobileCancelOrderParam.broker_id) Then
@@ -162,7 +164,7 @@ Namespace solveRen
                                 Exit Try
                             End If
                             If UseSecurityProtocalResp = "Y" Then
-                                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12
+                                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                             End If
                             strAPI = Get_API_URL(objMobileCancelOrderParam.broker_id)
                             Dim RequestInfo As New RequestInfoItem
@@ -246,6 +248,8 @@ Namespace solveRen
                                         End If
                                     End If
                                 Catch ex As Exception
+                                    _biz.DetectErrorMsg(ex, System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message)
+                                    jsCancelOrder.msg = "ERROR : " & System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message
                                     oEMSG = JsonConvert.DeserializeObject(Of BuySellResultMSG)(response.Content)
                                     If oEMSG IsNot Nothing AndAlso oEMSG.Message IsNot Nothing Then
                                         jsCancelOrder.msg = oEMSG.Message
@@ -341,7 +345,7 @@ Namespace solveRen
                         End If
 
                         If UseSecurityProtocalResp = "Y" Then
-                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
                         strAPI = Get_API_URL(objMobileViewOrderParam.broker_id)
 

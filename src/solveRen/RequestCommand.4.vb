@@ -58,15 +58,11 @@ Partial Public Class RequestCommand
 
                         If strSecurityProtocalRequest = "Y" Then
                             'force set sll / tls
-                            System.Net.ServicePointManager.SecurityProtocol = (System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12)
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
                         'Web API
-                        If cus_param.WebOrderApi <> "" Then
-                            web_api = cus_param.WebOrderApi
-                        Else
-                            web_api = Get_API_URL(cus_param.broker_id)
-                        End If
+                        web_api = Get_API_URL(cus_param.broker_id)
 
                         Dim _request_info As New RequestInfoItem
 
@@ -104,7 +100,7 @@ Partial Public Class RequestCommand
 
                                     'SET REJECT
                                     'Sample Replace: "Reject Code : DS,Reject Desc : ไม่พบ Order Number นี้ กรุณาตรวจสอบ"
-                                    result_item.OrderInfo.RejectMessage = result_item.OrderInfo.RejectMessage.Replace(vbLf, "")
+                                    result_item.OrderInfo.RejectMessage = If(result_item.OrderInfo.RejectMessage, "").Replace(vbLf, "")
                                     result_item.OrderInfo.RejectMessage = result_item.OrderInfo.RejectMessage.Replace("Reject Code : ", "")
                                     result_item.OrderInfo.RejectMessage = result_item.OrderInfo.RejectMessage.Replace("Reject Desc : ", ",")
 
@@ -209,15 +205,11 @@ Partial Public Class RequestCommand
 
                         If strSecurityProtocalRequest = "Y" Then
                             'force set sll / tls
-                            System.Net.ServicePointManager.SecurityProtocol = (System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12)
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
                         'Web API
-                        If cus_param.WebOrderApi <> "" Then
-                            web_api = cus_param.WebOrderApi
-                        Else
-                            web_api = Get_API_URL(cus_param.broker_id)
-                        End If
+                        web_api = Get_API_URL(cus_param.broker_id)
 
                         Dim _request_info As New RequestInfoItem
 
@@ -386,15 +378,11 @@ Partial Public Class RequestCommand
 
                         If strSecurityProtocalRequest = "Y" Then
                             'force set sll / tls
-                            System.Net.ServicePointManager.SecurityProtocol = (System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12)
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
                         'Web API
-                        If cus_param.WebOrderApi <> "" Then
-                            web_api = cus_param.WebOrderApi
-                        Else
-                            web_api = Get_API_URL(cus_param.broker_id.ToUpper)
-                        End If
+                        web_api = Get_API_URL(cus_param.broker_id.ToUpper)
 
                         Dim _request_info As New RequestInfoItem
 

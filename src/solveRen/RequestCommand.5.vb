@@ -67,14 +67,10 @@ Namespace solveRen
                         End If
 
                         If strUseSecurityProtocalRequest = "Y" Then
-                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Ssl3 Or Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls12
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
                         End If
 
-                        If pObj.WebOrderApi <> "" Then
-                            url_api = pObj.WebOrderApi
-                        Else
-                            url_api = Get_API_URL(pObj.broker_id)
-                        End If
+                        url_api = Get_API_URL(pObj.broker_id)
 
 
                         Dim oInfo As New RequestInfoItem
@@ -211,8 +207,8 @@ EndProcess:
                                             nIpo = CDbl(dr("ipo"))
                                             nCeiling = CDbl(dr("ceiling"))
                                             nFloor = CDbl(dr("floor"))
-                                            nPrev = CDbl(dr("prev"))
-                                            nLast = CDbl(dr("last"))
+                                            If Not IsDBNull(dr("prev")) Then nPrev = CDbl(dr("prev"))
+                                            If Not IsDBNull(dr("last")) Then nLast = CDbl(dr("last"))
                                             sFullName = dr("fullname").ToString
 
                                             If nPrev = 0 AndAlso nIpo <> 0 Then
@@ -443,7 +439,7 @@ EndProcess:
                         End If
 
                         If strUseSecurityProtocalRequest = "Y" Then
-                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Ssl3 Or Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls12
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
                         End If
 
                         'request url
@@ -512,19 +508,19 @@ EndProcess:
                                             url_api = oResultURL.BrokerInfo.Url
                                         Else
                                             result.msg = oResultURL.Results.Message
-                                            GoTo EndGetURL
+                                            GoTo EndProcess
                                         End If
                                     Else
                                         result.msg = response3.ErrorMessage
-                                        GoTo EndGetURL
+                                        GoTo EndProcess
                                     End If
-
+                                Else
+                                    url_api = Get_API_URL(pObj.broker_id)
                                 End If
                             Catch ex As Exception
                                 url_api = Get_API_URL(pObj.broker_id)
                             End Try
 
-EndGetURL:
                         Else
                             url_api = Get_API_URL(pObj.broker_id)
                         End If

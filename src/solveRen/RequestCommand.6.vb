@@ -193,7 +193,9 @@ Partial Public Class RequestCommand
                             End Using
                             sbLog.Append(_biz.SQL_Log(backupSQLText, strDB_NEWCUSTOMER_NAME, sqlText))
                             sbLog.AppendLine()
-                            HttpContext.Current.Cache.Insert(sCacheSymbolDisplayAtoAtcKey, oDicSymbolDisplayAtoAtcCache, Nothing, DateTime.Now.AddSeconds(dblCacheSecond), TimeSpan.Zero)
+                            If oDicSymbolDisplayAtoAtcCache IsNot Nothing Then
+                                HttpContext.Current.Cache.Insert(sCacheSymbolDisplayAtoAtcKey, oDicSymbolDisplayAtoAtcCache, Nothing, DateTime.Now.AddSeconds(dblCacheSecond), TimeSpan.Zero)
+                            End If
                         End If
 
                         ' The dictionary's values are copied into the list that goes out in the

@@ -82,7 +82,7 @@ Namespace solveRen
                             GoTo lnFinal
                         End If
                         If strUseSecurityProtocalRequest = "Y" Then
-                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Ssl3
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
                         Dim strToken As String = oItemObject.noti_token
                         If URL <> "" Then

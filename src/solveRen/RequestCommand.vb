@@ -168,7 +168,7 @@ Partial Public Class RequestCommand
                 End Using
             End If
         Catch ex As Exception
-
+            Me._biz.DetectErrorMsg(ex, System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message)
         End Try
 
         Return strData
@@ -282,9 +282,7 @@ Partial Public Class RequestCommand
                     End If
 
                     If (str_useSecurityProtocalRequest = "Y") Then
-                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType) Or _
-                            System.Net.SecurityProtocolType.Tls Or _
-                            System.Net.SecurityProtocolType.Ssl3
+                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
                     End If
 
 
@@ -322,7 +320,7 @@ Partial Public Class RequestCommand
                                         oRet.data.AuthenInfo.Account.RemoveAt(i)
                                     End If
                                 Next
-                                If bSetCurrentAccountChannel = True Then
+                                If bSetCurrentAccountChannel = True AndAlso oRet.data.AuthenInfo.Account.Count > 0 Then
                                     oRet.data.AuthenInfo.CurrentAccount = oRet.data.AuthenInfo.Account(0).Account
                                 End If
                                 oRet.status = True
@@ -434,9 +432,7 @@ Partial Public Class RequestCommand
                     End If
 
                     If (str_useSecurityProtocalRequest = "Y") Then
-                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType) Or _
-                            System.Net.SecurityProtocolType.Tls Or _
-                            System.Net.SecurityProtocolType.Ssl3
+                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
                     End If
 
                     If (requestParam.client_version <> "") Then
@@ -499,11 +495,12 @@ Partial Public Class RequestCommand
                                     oRet.msg = oRespGetBrokerTradeURLResult.ErrorMessage
                                     GoTo Label_Return
                                 End If
+                            Else
+                                url = Me.Get_API_URL(requestParam.broker_id)
                             End If
                         Catch ex As Exception
                             url = Me.Get_API_URL(requestParam.broker_id)
                         End Try
-Label_Return:
 
                     Else
                         url = Me.Get_API_URL(requestParam.broker_id)
@@ -575,6 +572,7 @@ Label_Return:
             oRet.msg = "ERROR : " & System.Reflection.MethodBase.GetCurrentMethod.ToString & " : " & ex.Message
 
         End Try
+Label_Return:
 
         oRet.end_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss", oGlobalCulture)
         _returnBro = EncryptData(oRet)
