@@ -153,7 +153,9 @@ Public Class EncryptDecryptRequestData
 
 
                 '// transform string into encrypted byte array
-                oGetedCipherTextByteArray = oRcipher.CreateEncryptor().TransformFinalBlock(arrayBytesCipherText, 0, arrayBytesCipherText.Length)
+                Using oTransform As ICryptoTransform = oRcipher.CreateEncryptor()
+                    oGetedCipherTextByteArray = oTransform.TransformFinalBlock(arrayBytesCipherText, 0, arrayBytesCipherText.Length)
+                End Using
 
                 '// get Base64 string from encrypted byte array
                 strCipherText = Convert.ToBase64String(oGetedCipherTextByteArray)
@@ -233,7 +235,9 @@ Public Class EncryptDecryptRequestData
                 CipherByteArray = Convert.FromBase64String(strInPutText)
 
                 '// decrypt transformed message
-                oByteArrayTxtDesC = oRcipher.CreateDecryptor().TransformFinalBlock(CipherByteArray, 0, CipherByteArray.Length)
+                Using oTransform As ICryptoTransform = oRcipher.CreateDecryptor()
+                    oByteArrayTxtDesC = oTransform.TransformFinalBlock(CipherByteArray, 0, CipherByteArray.Length)
+                End Using
 
 
 

@@ -66,11 +66,11 @@ Public Class clsCompression
             arrPlainText = oEncoding.GetBytes(Data)
             oCryptoTransform = oAlgorithm.CreateEncryptor()
             arrEncryptText = oCryptoTransform.TransformFinalBlock(arrPlainText, 0, arrPlainText.Length)
-            oAlgorithm.Clear()
+            oCryptoTransform.Dispose()
             strEncryptResult = Convert.ToBase64String(arrEncryptText, 0, arrEncryptText.Length)
 
         Catch ex As Exception
-
+            Throw New Exception(System.Reflection.MethodInfo.GetCurrentMethod().ToString() & " : " & ex.Message)
         End Try
 
         Return strEncryptResult
@@ -91,11 +91,11 @@ Public Class clsCompression
             arrEncryptText = Convert.FromBase64String(Data)
             oCryptoTransform = oAlgorithm.CreateDecryptor()
             arrPlainText = oCryptoTransform.TransformFinalBlock(arrEncryptText, 0, arrEncryptText.Length)
-            oAlgorithm.Clear()
+            oCryptoTransform.Dispose()
             strDecryptResult = Encoding.UTF8.GetString(arrPlainText)
 
         Catch ex As Exception
-
+            Throw New Exception(System.Reflection.MethodInfo.GetCurrentMethod().ToString() & " : " & ex.Message)
         End Try
 
         Return strDecryptResult

@@ -12,7 +12,7 @@ Imports System.Data.SqlClient
 ''' </summary>
 Public Class clsEncryption
     Private Const Base64Chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789/"
-    Private Const keyEncryptionQueryStringParam As String = "<query-string-encryption-key>"
+    Private Shared ReadOnly keyEncryptionQueryStringParam As String = System.Configuration.ConfigurationManager.AppSettings("QueryStringEncryptionKey")
 
     Public Shared Function EncryptionQueryStringParam(str As String) As String
         Return EncryptionBase64Chars(str, keyEncryptionQueryStringParam)
@@ -60,7 +60,7 @@ Public Class clsEncryption
             Next
             ret = MD5Decrypt(ret, key, True)
         Catch ex As Exception
-
+            Throw New Exception(System.Reflection.MethodInfo.GetCurrentMethod().ToString() & " : " & ex.Message)
         End Try
         Return ret
     End Function
