@@ -261,7 +261,7 @@ Public Class Template
                                     If dtPassword Is Nothing Then
                                         dtPassword = New Dictionary(Of String, String)
                                     End If
-                                    dtPassword.Add(Templatex, dww("sHotkeys"))
+                                    dtPassword.Add(Templatex, dww("sHotkeys").ToString)
                                 Next
                             End If
                         End If
@@ -299,7 +299,7 @@ Public Class Template
                                         If dtPassword.ContainsKey(sName) = True Then
                                             .sHotkeys = dtPassword.Item(sName)
                                         Else
-                                            .sHotkeys = drx("sHotkeys")
+                                            .sHotkeys = drx("sHotkeys").ToString
                                         End If
 
                                         .iPrivilagePackage = drx("iPrivilagePackage")
@@ -336,7 +336,7 @@ Public Class Template
                                         Else
                                             .sDescription = drx("sDescription")
                                         End If
-                                        .sHotkeys = drx("sHotkeys")
+                                        .sHotkeys = drx("sHotkeys").ToString
                                     End With
                                     If objResult.data.customTemplate Is Nothing Then
                                         objResult.data.customTemplate = New List(Of GetAllNewTemplateResultItem_CT)
@@ -375,15 +375,11 @@ Public Class Template
                                         .name = ReplaceSpecialCharTemplate(CheckArrayFromDatabase(drx, "sName"), eReplaceSpecialCharTemplate.fromDB)
                                         .description = drx("sDescription")
                                     End With
-                                    listStandard.Add(drx("sTemplateName"))
                                     If Not dictGroupTemplate.ContainsKey(drx("id")) Then
                                         dictGroupTemplate.Add(drx("id"), itemGT)
-
-                                        If drx("id") <> 1 Then
-                                            listStandard = New List(Of String)
-                                            listStandard.Add(drx("sTemplateName"))
-                                        End If
                                     End If
+                                    listStandard = New List(Of String)(If(dictGroupTemplate(drx("id")).templates, New String() {}))
+                                    listStandard.Add(drx("sTemplateName"))
                                     dictGroupTemplate(drx("id")).templates = listStandard.ToArray
 
                                 Next
@@ -396,7 +392,7 @@ Public Class Template
                     sbSQL.Length = 0
                     sbSQL.Append("SELECT sFavoriteCustomTemplateNames, sFavoriteTemplateIds ")
                     sbSQL.Append("FROM tblFavoriteTemplate ")
-                    sbSQL.Append("WHERE sUserId = '" & EscapeSql(objParam.sUserId) & "' ")
+                    sbSQL.Append("WHERE sUserId = '" & EscapeSql(objParam.sUserId) & "' and iBrokerId = '" & EscapeSql(objParam.iBrokerId) & "' ")
 
                     strQuery = sbSQL.ToString.Trim
 
@@ -590,7 +586,7 @@ Exit_Function:
                                                 db.ExecuteNoQuery(objDBT.sDatabase, strQuery)
                                             Else
                                                 stringToinsert = String.Join(",", arrFavTemplateList)
-                                                stringToinsert = stringToinsert.Replace("'", "")
+                                                stringToinsert = stringToinsert.Substring(1, stringToinsert.Length - 2).Replace("','", ",")
                                                 sbSQL.Length = 0
                                                 sbSQL.Append("UPDATE tblFavoriteTemplate SET sFavoriteTemplateIds = '" & EscapeSql(stringToinsert) & "', tLastUpdate = now() WHERE sUserId = '" & EscapeSql(objParam.sUserId) & "' and iBrokerId = '" & EscapeSql(objParam.iBrokerId) & "' ")
                                                 strQuery = sbSQL.ToString.Trim
@@ -615,7 +611,7 @@ Exit_Function:
                                                 db.ExecuteNoQuery(objDBT.sDatabase, strQuery)
                                             Else
                                                 stringToinsert = String.Join(",", arrFavTemplateList)
-                                                stringToinsert = stringToinsert.Replace("'", "")
+                                                stringToinsert = stringToinsert.Substring(1, stringToinsert.Length - 2).Replace("','", ",")
                                                 sbSQL.Length = 0
                                                 sbSQL.Append("UPDATE tblFavoriteTemplate SET sFavoriteCustomTemplateNames = '" & EscapeSql(stringToinsert) & "', tLastUpdate = now() WHERE sUserId = '" & EscapeSql(objParam.sUserId) & "' and iBrokerId = '" & EscapeSql(objParam.iBrokerId) & "' ")
                                                 strQuery = sbSQL.ToString.Trim

@@ -933,9 +933,9 @@ Public Class Market
                                                 With dataSymbol
                                                     ' Example: last 1610 and prev 1600 give chg 10 and
                                                     ' pchg 0.625, shown as 0.63. pchg is computed only
-                                                    ' for a nonzero change, so a zero change gives 0.
+                                                    ' for a nonzero change and a nonzero prev, else it is 0.
                                                     dblChg = dblLast - dblPrevall
-                                                    If (dblChg <> 0) Then
+                                                    If (dblChg <> 0 AndAlso dblPrevall <> 0) Then
                                                         dblPChg = dblChg * 100 / dblPrevall
                                                     End If
                                                     .symbol = strShare
@@ -2148,12 +2148,12 @@ Public Class Market
                     End Using
                 End Using
 
-                ' Replaces every message set earlier, including the unknown-symbol message,
-                ' whenever no exception occurred.
-                result.msg = "Success"
+                ' Success, unless an unknown symbol left its message above.
+                If result.msg = "" Then result.msg = "Success"
                 result.status = True
             Catch ex As Exception
                 result.msg = ex.Message
+                result.status = False
                 _biz.DetectErrorMsg(ex, System.Reflection.MethodBase.GetCurrentMethod().ToString() & " : " & ex.Message)
             End Try
 

@@ -18,9 +18,9 @@ Public Class MarketTests
         Sql("prs", "INSERT INTO ref_sc (marketstatus, status_desc) VALUES ('S', 'Start'), ('O', 'Open'), ('I', 'Intermission')")
     End Sub
 
-    Private Shared Function Market(ByVal param As String) As JObject
+    Private Shared Function Market(ByVal param As String, Optional ByVal msg As String = "Success") As JObject
         Dim answer As JObject = JObject.Parse(ReturnValue("HTML_NEW_DESIGN_0036", param))
-        Assert.Equal("Success", answer("msg").ToString())
+        Assert.Equal(msg, answer("msg").ToString())
         Return answer
     End Function
 
@@ -124,7 +124,7 @@ Public Class MarketTests
     <Fact>
     Public Sub SymbolNeitherIndexNorListedShareGetsNoChart()
         Sql("prs", "INSERT INTO SU (secnum, share, sharename, sharetype, delist, npg, boardlot) VALUES (13, 'OLD', 'Old PCL', 'S', 'D', '', 100)")
-        Dim answer As JObject = Market("{""pullhtml01"":true,""pullhtml02"":false,""pullhtml03"":false,""symbol"":""XYZ,True:OLD,True""}")
+        Dim answer As JObject = Market("{""pullhtml01"":true,""pullhtml02"":false,""pullhtml03"":false,""symbol"":""XYZ,True:OLD,True""}", "Please correct your symbol !")
         Assert.Equal(JTokenType.Null, answer("data")("chart_data").Type)
     End Sub
 

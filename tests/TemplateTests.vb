@@ -81,6 +81,28 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
+    Public Sub ListsTemplatesWithoutAHotkeyGroupsInAnyRowOrderAndOnlyThisBrokersFavourites()
+        Sql("template_broker", "INSERT INTO tblStandardTemplate (sName, sDescription, iPrivilagePackage, bIsDefault, iHotKeysCode, bEnabled) VALUES ('Bare', 'bare', 1, 0, 9, 1)")
+        Sql("template_broker", "INSERT INTO tblCustomStdTemplate (sUserId, sName, iHotKeysCode) VALUES (@p0, 'Chart', 9)", User)
+        Sql("template_broker", "INSERT INTO tblCustomTemplate (sUserId, iBrokerId, sName, sDescription, iHotKeysCode) VALUES (@p0, 98, 'Loose', 'loose', 9)", User)
+        Sql("template_broker", "DELETE FROM tblGroupByTemplate")
+        Sql("template_broker", "INSERT INTO tblGroupTemplate (id, sName, sDescription, bEnabled) VALUES (2, 'Two', 'two', 1)")
+        Sql("template_broker", "INSERT INTO tblGroupByTemplate (iGroupId, sTemplateName) VALUES (2, 'Chart'), (1, 'Trend'), (2, 'Bare'), (1, 'Chart')")
+        Sql("template_broker", "INSERT INTO tblFavoriteTemplate (sUserId, iBrokerId, sFavoriteCustomTemplateNames, sFavoriteTemplateIds) VALUES (@p0, 98, 'Loose', 'Trend'), (@p0, 97, 'Other', 'Chart')", User)
+        ' Without the trading feature the group rows come in the order they were stored.
+        Sql("newcustomer", "UPDATE tbl_trans_package_config SET value = 'N' WHERE package_id = 9001 AND name = 'i2Trade'")
+
+        Dim data As JToken = List("Platinum")
+        Dim templates = data("template").ToDictionary(Function(t) t("sName").ToString())
+        Assert.Equal("", templates("Bare")("sHotkeys").ToString())
+        Assert.Equal("", templates("Chart")("sHotkeys").ToString())
+        Assert.Equal("", data("customTemplate").Single()("sHotkeys").ToString())
+        Assert.Equal({"All: Trend,Chart", "Two: Chart,Bare"}, data("groupTemplate").Select(Function(g) g("name").ToString() & ": " & String.Join(",", g("templates").Values(Of String)())).OrderBy(Function(g) g))
+        Assert.Equal({"Trend"}, data("favoritestandard").Values(Of String)())
+        Assert.Equal({"Loose"}, data("favoritecustom").Values(Of String)())
+    End Sub
+
+    <Fact>
     Public Sub AddsAFavouriteOnceAndUpToThePackageLimit()
         Sql("newcustomer", "INSERT INTO tbl_trans_package_config (package_id, feature_id, name, value) VALUES (9001, 84, @p0, '2')", LimitName)
         Assert.Equal("Success", Add("Trend", 0))
@@ -103,8 +125,10 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub Html5RunsTheTemplateJobsForTheServiceSession()
-        Dim html5 = Function(cmd As String, param As Object) JObject.Parse(Html5ReturnValue("someone", "eft_user_norlania", cmd, JsonConvert.SerializeObject(param)))
+    Public Sub Html5RunsTheTemplateJobsForAStoredSessionOnly()
+        Assert.Equal("ERROR_AUTHENTICATION_EXPIRED", Html5ReturnValue("someone", "eft_user_norlania", "HTML_NEW_DESIGN_0040", JsonConvert.SerializeObject(New With {.sUserId = User, .iBrokerId = "98", .Package = "Gold"})))
+        Sql("html5", "INSERT IGNORE INTO tbl_trans_authentication (user_id, session_web_id) VALUES (@p0, @p1)", "someone", "template-session")
+        Dim html5 = Function(cmd As String, param As Object) JObject.Parse(Html5ReturnValue("someone", "template-session", cmd, JsonConvert.SerializeObject(param)))
         Assert.Equal("Success", html5("HTML_NEW_DESIGN_0041", New With {.sUserId = User, .iBrokerId = "98", .Template = "Chart", .Type = 0})("msg").ToString())
         Assert.Equal({"Chart"}, html5("HTML_NEW_DESIGN_0040", New With {.sUserId = User, .iBrokerId = "98", .Package = "Gold"})("data")("favoritestandard").Values(Of String)())
         Assert.Equal("Success", html5("HTML_NEW_DESIGN_0042", New With {.sUserId = User, .iBrokerId = "98", .Template = "Chart", .Type = 0})("msg").ToString())

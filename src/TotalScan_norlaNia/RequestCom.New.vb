@@ -50,7 +50,7 @@ Partial Public Class RequestCommand
             objCmd.Append("FROM daily_price as dp ")
             ' Keeps only shares with a daily price in the 30 days before now, excluding the cutoff
             ' date itself. max(timestamp) is selected but only the share list is used.
-            objCmd.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            objCmd.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             strQuery = objCmd.ToString.Trim()
             ' Cleared so that an empty result leaves strSymbol empty and skips every later stage.
             strSymbol = ""

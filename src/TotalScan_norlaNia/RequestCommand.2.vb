@@ -73,7 +73,7 @@ Partial Public Class RequestCommand
             sb.Append("FROM daily_price as dp ")
             ' The cutoff uses the server clock. A share drops out when its last daily_price row
             ' with symboltypeid 0 is 30 or more days old.
-            sb.Append("WHERE dp.share in(" & strSymbolList & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            sb.Append("WHERE dp.share in(" & strSymbolList & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             strSQL = sb.ToString.Trim
             ' Cleared so that a query with no rows leaves the list empty and skips the following
             ' stages.

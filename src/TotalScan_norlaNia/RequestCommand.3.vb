@@ -58,7 +58,7 @@ Namespace TotalScan_norlaNia
                 sql.Append("FROM daily_price as dp ")
                 ' The cutoff is 30 days before today as yyyy-MM-dd, so only shares with a price
                 ' row after that date pass on.
-                sql.Append("WHERE dp.share in(" & strList & ") and dp.timestamp>'" & Date.Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+                sql.Append("WHERE dp.share in(" & strList & ") and dp.timestamp>'" & Date.Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
                 strSql = sql.ToString.Trim()
                 strList = ""
                 runningfrom = ""

@@ -60,7 +60,7 @@ Partial Public Class RequestCommand
 			oSB.Append("FROM daily_price as dp ")
 			' Keeps only shares with a row dated after the day thirty days back; grouping gives
 			' one row per share.
-			oSB.Append("WHERE dp.share in(" & strWatchlist & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+			oSB.Append("WHERE dp.share in(" & strWatchlist & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
 			strSQL = oSB.ToString().Trim()
 			' Cleared so that if no share traded in the window, every later stage is skipped and
 			' an empty result is returned.

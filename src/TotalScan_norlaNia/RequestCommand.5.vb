@@ -56,7 +56,7 @@ Namespace TotalScan_norlaNia
                 sb.Append("FROM daily_price as dp ")
                 ' Keeps only shares with a daily price row newer than 30 days before the server's
                 ' current date, compared as a yyyy-MM-dd string.
-                sb.Append("WHERE dp.share in(" & str_result & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+                sb.Append("WHERE dp.share in(" & str_result & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
                 sql_up = sb.ToString().Trim
                 ' Cleared so that when no share traded in the last 30 days the string stays empty
                 ' and every later stage is skipped.

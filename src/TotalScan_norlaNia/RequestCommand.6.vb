@@ -58,7 +58,7 @@ Partial Public Class RequestCommand
             objSQL.Append("FROM daily_price as dp ")
             ' Keeps symbols that have a daily price after the date 30 days back, with symboltypeid
             ' 0.
-            objSQL.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            objSQL.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             strSQL_Main = objSQL.ToString().Trim()
 
             ' Cleared before the query so that no rows leaves it empty and the later stages are

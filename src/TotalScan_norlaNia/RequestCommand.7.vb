@@ -57,7 +57,7 @@ Partial Public Class RequestCommand
             strSQL.Append("FROM daily_price as dp ")
             ' strCriteria must already be a quoted, comma-separated list in the same form as the
             ' one built below. It goes straight into the IN clause.
-            strSQL.Append("WHERE dp.share in(" & strCriteria & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            strSQL.Append("WHERE dp.share in(" & strCriteria & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             strQuery = strSQL.ToString.Trim
 
 #End Region

@@ -50,7 +50,7 @@ Partial Public Class RequestCommand
             SQLQuery.Append("FROM daily_price as dp ")
             ' Keeps only shares with a symboltypeid 0 price in the last 30 days. The GROUP BY
             ' gives one row per share.
-            SQLQuery.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            SQLQuery.Append("WHERE dp.share in(" & strSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             strSQLScript = SQLQuery.ToString.Trim
             ' Cleared so that an empty result leaves strSymbol empty and the later stages are
             ' skipped.

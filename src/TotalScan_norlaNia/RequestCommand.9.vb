@@ -53,8 +53,8 @@ Partial Public Class RequestCommand
 
             Using dt As DataTable = contech.ExecuteToDataTable(_biz.strDB_TECHNICAL_NAME, strSQL)
                 If dt IsNot Nothing Then
-                    If dt.Rows.Count > 0 Then
-                        val = CDate(dt.Rows(0)("timestamp").ToString()).ToString("yyyy-MM-dd")
+                    If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("timestamp")) Then
+                        val = CDate(dt.Rows(0)("timestamp").ToString()).ToString("yyyy-MM-dd", oGlobalCulture)
                     End If
                 End If
             End Using
@@ -66,7 +66,7 @@ Partial Public Class RequestCommand
         ''default value
         If val = "" Then
             ' This fallback is returned without being cached.
-            val = Now.ToString("yyyy-MM-dd")
+            val = Now.ToString("yyyy-MM-dd", oGlobalCulture)
         End If
 
         Return val
@@ -95,8 +95,8 @@ Partial Public Class RequestCommand
 
             Using dt As DataTable = conpsim.ExecuteToDataTable(_biz.strDB_PSIMS_NAME, strSQL)
                 If dt IsNot Nothing Then
-                    If dt.Rows.Count > 0 Then
-                        val = CDate(dt.Rows(0)("timestamp").ToString()).ToString("yyyy-MM-dd")
+                    If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("timestamp")) Then
+                        val = CDate(dt.Rows(0)("timestamp").ToString()).ToString("yyyy-MM-dd", oGlobalCulture)
                     End If
                 End If
             End Using
@@ -105,7 +105,7 @@ Partial Public Class RequestCommand
 
         ''default value
         If val = "" Then
-            val = Now.ToString("yyyy-MM-dd")
+            val = Now.ToString("yyyy-MM-dd", oGlobalCulture)
         End If
 
         Return val

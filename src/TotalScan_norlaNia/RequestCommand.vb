@@ -14,7 +14,7 @@ Partial Public Class RequestCommand
     ''' set before either method is called.
     ''' </summary>
     Public _biz As BizDLL
-    Public oGlobalCulture As Globalization.CultureInfo
+    Public oGlobalCulture As Globalization.CultureInfo = New Globalization.CultureInfo("en-GB")
 
     ''' <summary>
     ''' Returns the screen menu as JSON on every path. On failure, msg starts with "ERROR : " and

@@ -67,7 +67,7 @@ Partial Public Class RequestCommand
             sbSQL.Append("FROM daily_price as dp ")
             ' Keeps only shares with a symboltypeid 0 price row in the last 30 days. The GROUP BY
             ' yields one row per share, so the list has no repeats.
-            sbSQL.Append("WHERE dp.share in(" & strStartSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd") & "' and dp.symboltypeid=0 group by dp.share")
+            sbSQL.Append("WHERE dp.share in(" & strStartSymbol & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
             sql = sbSQL.ToString().Trim()
             strStartSymbol = ""
             strTotalScanDateTime = ""
