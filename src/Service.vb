@@ -31,12 +31,7 @@ Public Class Service
 
 
     Public Sub New()
-        If Not Application("BizDLL") Is Nothing Then
-            _biz = CType(Application("BizDLL"), BizDLL)
-        Else
-            _biz = New BizDLL(Me)
-            Application("BizDLL") = _biz
-        End If
+        _biz = New BizDLL(Me)
     End Sub
 
     Private Shared Function EscapeSqlValue(ByVal value As String) As String
@@ -74,13 +69,6 @@ Public Class Service
                 strRes = ReturnValue(strKeyAuth, strCmd, strParam)
             End If
 
-            If strCmd = "HTML_NEW_DESIGN_0031" Or strCmd = "HTML_NEW_DESIGN_0032" Or strCmd = "HTML_NEW_DESIGN_0033" Or strCmd = "HTML_NEW_DESIGN_0034" Or strCmd = "HTML_NEW_DESIGN_0040" Or strCmd = "HTML_NEW_DESIGN_0041" Or strCmd = "HTML_NEW_DESIGN_0042" Then
-                If strSessionWebId.Trim() = "eft_user_norlania" Then
-                    bCheck = True
-                    strRes = ReturnValue(strKeyAuth, strCmd, strParam)
-                End If
-            End If
-
             If Not bCheck Then
                 If strKeyAuth.Trim().ToLower() = _biz.KeyAuth.Trim().ToLower() OrElse strKeyAuth.Trim() <> "" Then
                     Dim strSql As String = "select session_web_id from tbl_trans_authentication where user_id='" & EscapeSqlValue(strUserId) & "' and session_web_id='" & EscapeSqlValue(strSessionWebId) & "';"
@@ -115,7 +103,8 @@ Public Class Service
             End If
 
         Catch ex As Exception
-
+            _biz.DetectErrorMsg(ex, MethodBase.GetCurrentMethod.ToString & " : " & ex.Message)
+            strRes = "[Html5 Return Value] " & ex.Message
         End Try
 
         Return strRes
@@ -405,7 +394,7 @@ Public Class Service
 
                             If arrStr.GetUpperBound(0) >= 4 Then
                                 strLine = arrStr(4)
-                                strSubLine = arrStr(5)
+                                If arrStr.GetUpperBound(0) >= 5 Then strSubLine = arrStr(5)
                             End If
 
                             'Check Special Local
@@ -508,7 +497,7 @@ Public Class Service
                                     End If
                                 End If
 
-                                If arrStr.Length >= 27 AndAlso arrStr(26).Trim() <> "" AndAlso arrStr(26) Is GetType(Boolean) Then
+                                If arrStr.Length >= 27 AndAlso arrStr(26).Trim() <> "" AndAlso Boolean.TryParse(arrStr(26).Trim(), Nothing) Then
                                     showSetMarketGraph = CType(arrStr(26).Trim(), Boolean)
                                 End If
 
@@ -1167,6 +1156,8 @@ Public Class Service
                         Case "1007"
                             If arrStr.Length = 1 Then
                                 strRes = _biz.GetShortFinancial(arrStr(0), 6, False)
+                            ElseIf arrStr.Length = 2 Then
+                                strRes = _biz.GetShortFinancial(arrStr(0), arrStr(1), False)
                             Else
                                 strRes = _biz.GetShortFinancial(arrStr(0), arrStr(1), arrStr(2))
                             End If

@@ -66,6 +66,10 @@ Public Class ServiceTests
         Assert.StartsWith("{""method"":""GetGraphNormalData_ImproveCache"",""args"":[""PTT"",", parts(0))
         Dim today As DayOfWeek = DateTime.Today.DayOfWeek
         Assert.Equal((today <> DayOfWeek.Saturday AndAlso today <> DayOfWeek.Sunday).ToString(), parts(1))
+
+        ' The 27th field is either "dashboard" or the market-graph flag.
+        fields(26) = "true"
+        Assert.True(CBool(JObject.Parse(ReturnValue("007", String.Join("|", fields)))("args")(28)))
     End Sub
 
     <Fact>
