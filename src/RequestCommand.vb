@@ -366,7 +366,7 @@ Public Class Template
                         If dtGroupTemplate IsNot Nothing Then
                             If dtGroupTemplate.Rows.Count > 0 Then
                                 Dim stringName As String = ""
-                                Dim listStandard As New List(Of String)
+                                Dim listStandard As List(Of String)
                                 For Each drx As DataRow In dtGroupTemplate.Rows
 
 

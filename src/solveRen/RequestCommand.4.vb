@@ -57,7 +57,7 @@ Partial Public Class RequestCommand
                     Else
 
                         If strSecurityProtocalRequest = "Y" Then
-                            'force set sll / tls
+                            'force TLS 1.2
                             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
@@ -204,7 +204,7 @@ Partial Public Class RequestCommand
                     Else
 
                         If strSecurityProtocalRequest = "Y" Then
-                            'force set sll / tls
+                            'force TLS 1.2
                             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
@@ -377,7 +377,7 @@ Partial Public Class RequestCommand
                     Else
 
                         If strSecurityProtocalRequest = "Y" Then
-                            'force set sll / tls
+                            'force TLS 1.2
                             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                         End If
 
