@@ -33,7 +33,7 @@ Partial Public Class RequestCommand
         Dim strBrokerId As String = ""
         Dim oResult As New Dictionary(Of String, String)
         Dim strCacheKey As String = ""
-        Dim bUsedSecurityRequest As Boolean = False
+        Dim bSendOrderAllowed As Boolean = False
 
         Dim intCacheExpireTime As Int32 = 60
         Dim dicCacheSendOrder As New Dictionary(Of String, CacheSendOrder)
@@ -127,12 +127,12 @@ Partial Public Class RequestCommand
             End If
 
             If strSendOrderPermission.Trim.ToUpper = "Y" Then
-                bUsedSecurityRequest = True
+                bSendOrderAllowed = True
             Else
-                bUsedSecurityRequest = False
+                bSendOrderAllowed = False
             End If
 
-            If bUsedSecurityRequest Then
+            If bSendOrderAllowed Then
 
                 Using db As New OnlineAsset.Libraries.Database.MySQLConnector(strDB_USERNAME, strDB_PASSWORD, strDB_PRS_IP)
                     With sql
@@ -432,24 +432,24 @@ Partial Public Class RequestCommand
 
                         Dim textData As String = ""
 
-                        Dim xi As New MobileViewOrderByOrderNoParam
-                        xi.broker_id = oParam.broker_id
-                        xi.authen_key = oParam.authen_key
-                        xi.account = oParam.account
-                        xi.orderlist = New List(Of ViewOrderByOrderNoParam_orderObj)
-                        xi.WebOrderApi = strWebSvcURL
+                        Dim viewParam As New MobileViewOrderByOrderNoParam
+                        viewParam.broker_id = oParam.broker_id
+                        viewParam.authen_key = oParam.authen_key
+                        viewParam.account = oParam.account
+                        viewParam.orderlist = New List(Of ViewOrderByOrderNoParam_orderObj)
+                        viewParam.WebOrderApi = strWebSvcURL
 
-                        Dim x As New ViewOrderByOrderNoParam_orderObj
-                        x.OrderNumber = rtnItem.NewOrderInfo.OrderNumber
-                        x.IsAfterClose = rtnItem.NewOrderInfo.IsAfterClose
-                        x.ActionType = "N"
-                        xi.orderlist.Add(x)
+                        Dim orderItem As New ViewOrderByOrderNoParam_orderObj
+                        orderItem.OrderNumber = rtnItem.NewOrderInfo.OrderNumber
+                        orderItem.IsAfterClose = rtnItem.NewOrderInfo.IsAfterClose
+                        orderItem.ActionType = "N"
+                        viewParam.orderlist.Add(orderItem)
 
                         If oParam.broker_id = "3" OrElse oParam.broker_id = "7" OrElse oParam.broker_id = "11" OrElse oParam.broker_id = "27" OrElse oParam.broker_id = "15" Then
                             System.Threading.Thread.Sleep(3000)
                         End If
 
-                        oResultViewBy = JsonConvert.DeserializeObject(Of ViewOrderByOrderNoResult)(DecryptData(ViewOrderByOrderNo(EncryptData(xi))))
+                        oResultViewBy = JsonConvert.DeserializeObject(Of ViewOrderByOrderNoResult)(DecryptData(ViewOrderByOrderNo(EncryptData(viewParam))))
 
                         If oResultViewBy.data.FailsOrder.Count > 0 Then
                             rtn.msg = oResultViewBy.data.FailsOrder(0).Message

@@ -36,12 +36,12 @@ Namespace solveRen
 
             Dim objViewOrderByOrderNoResult As New ViewOrderByOrderNoResult
             Dim strOut As String
-            Dim bUseAgress As Boolean = False
+            Dim bSendOrderAllowed As Boolean = False
             Dim strQueryCache As New System.Text.StringBuilder
             Dim strSQLCommand As String = ""
-            Dim cacheStockUsed As CacheSendOrder = Nothing
+            Dim cacheItem As CacheSendOrder = Nothing
             Dim dicStockUsed As New Dictionary(Of String, String)
-            Dim dicAllStockUsed As New Dictionary(Of String, CacheSendOrder)
+            Dim dicCacheSendOrder As New Dictionary(Of String, CacheSendOrder)
             Dim strCacheName As String = "Cache_SendOrder_Buy_Sell"
             Dim strCache_SendOrder As String = ""
             Dim dbCacheTime As Integer = 60
@@ -71,8 +71,8 @@ Namespace solveRen
                             Exit Try
                         End If
 
-                        dicAllStockUsed = HttpContext.Current.Cache(strCacheName)
-                        If dicAllStockUsed Is Nothing Then
+                        dicCacheSendOrder = HttpContext.Current.Cache(strCacheName)
+                        If dicCacheSendOrder Is Nothing Then
                             Using dbMySql As New MySQLConnector(strDB_USERNAME, strDB_PASSWORD, strDB_HTML5_IP)
                                 strQueryCache.Length = 0
                                 strQueryCache.Append("SELECT tordano_broker_id,send_order_ios,send_order_android ")
@@ -81,39 +81,39 @@ Namespace solveRen
                                 Using dt As DataTable = dbMySql.ExecuteToDataTable(strDB_HTML5_NAME, strSQLCommand)
                                     If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                                         For Each dr As DataRow In dt.Rows
-                                            cacheStockUsed = New CacheSendOrder
-                                            cacheStockUsed.sendorder_android = dr("send_order_android").ToString.Trim
-                                            cacheStockUsed.sendorder_ios = dr("send_order_ios").ToString.Trim
-                                            If dicAllStockUsed Is Nothing Then
-                                                dicAllStockUsed = New Dictionary(Of String, CacheSendOrder)
+                                            cacheItem = New CacheSendOrder
+                                            cacheItem.sendorder_android = dr("send_order_android").ToString.Trim
+                                            cacheItem.sendorder_ios = dr("send_order_ios").ToString.Trim
+                                            If dicCacheSendOrder Is Nothing Then
+                                                dicCacheSendOrder = New Dictionary(Of String, CacheSendOrder)
                                             End If
-                                            If Not dicAllStockUsed.ContainsKey(dr("tordano_broker_id").ToString) Then
-                                                dicAllStockUsed.Add(dr("tordano_broker_id").ToString.Trim, cacheStockUsed)
+                                            If Not dicCacheSendOrder.ContainsKey(dr("tordano_broker_id").ToString) Then
+                                                dicCacheSendOrder.Add(dr("tordano_broker_id").ToString.Trim, cacheItem)
                                             End If
                                         Next
                                     End If
                                 End Using
-                                If dicAllStockUsed IsNot Nothing Then
-                                    HttpContext.Current.Cache.Insert(strCacheName, dicAllStockUsed, Nothing, DateTime.Now.AddMinutes(dbCacheTime), TimeSpan.Zero)
+                                If dicCacheSendOrder IsNot Nothing Then
+                                    HttpContext.Current.Cache.Insert(strCacheName, dicCacheSendOrder, Nothing, DateTime.Now.AddMinutes(dbCacheTime), TimeSpan.Zero)
                                 End If
                             End Using
                         End If
-                        If dicAllStockUsed IsNot Nothing AndAlso dicAllStockUsed.ContainsKey(objMobileCancelOrderParam.broker_id) Then
-                            cacheStockUsed = dicAllStockUsed.Item(objMobileCancelOrderParam.broker_id)
+                        If dicCacheSendOrder IsNot Nothing AndAlso dicCacheSendOrder.ContainsKey(objMobileCancelOrderParam.broker_id) Then
+                            cacheItem = dicCacheSendOrder.Item(objMobileCancelOrderParam.broker_id)
                             If objMobileCancelOrderParam.device_name.Trim.ToUpper = "IOS" Then
-                                strCache_SendOrder = cacheStockUsed.sendorder_ios
+                                strCache_SendOrder = cacheItem.sendorder_ios
                             Else
-                                strCache_SendOrder = cacheStockUsed.sendorder_android
+                                strCache_SendOrder = cacheItem.sendorder_android
                             End If
                         End If
                         If strCache_SendOrder.Trim.ToUpper = "Y" Then
-                            bUseAgress = True
+                            bSendOrderAllowed = True
                         Else
-                            bUseAgress = False
+                            bSendOrderAllowed = False
                         End If
 
 
-                        If bUseAgress = True Then
+                        If bSendOrderAllowed = True Then
                             If objMobileCancelOrderParam.user_id.Trim = "" Then
                                 jsCancelOrder.msg = "[user_id] is empty!"
                                 Exit Try
@@ -187,9 +187,7 @@ Namespace solveRen
                                     .DeviceModel = EncryptDataToAES(objMobileCancelOrderParam.device_model, True)
                                     .DeviceName = EncryptDataToAES(objMobileCancelOrderParam.device_name, True)
 
-                                    Dim strCustomIP As String = ""
-                                    strCustomIP = RequestInfo.http_client_ip
-                                    .LocalIp = EncryptDataToAES(strCustomIP, True)
+                                    .LocalIp = EncryptDataToAES(RequestInfo.http_client_ip, True)
                                     .UserAgent = RequestInfo.user_agent
                                 End With
                             End With

@@ -367,7 +367,7 @@ EndProcess:
 
             result.start_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss", oGlobalCulture)
 
-            Dim tmpDT1 As String = ""
+            Dim sqlStartTime As String = ""
             Dim DtFull As String = ""
 
             Dim logDesc As New StringBuilder()
@@ -446,16 +446,16 @@ EndProcess:
                         If pObj.client_version <> "" Then
 
                             Dim str_BrokerId As String = ""
-                            Dim tmpBrokerId As String = ""
+                            Dim sSQL As String = ""
                             Dim isFoundMap As Boolean = False
-                            tmpBrokerId = "select broker_id_efintrade, url_path from tbl_trans_efintrade_type where group_id='2' and broker_id_set='" & pObj.broker_id.Replace("\", "\\").Replace("'", "''") & "';"
+                            sSQL = "select broker_id_efintrade, url_path from tbl_trans_efintrade_type where group_id='2' and broker_id_set='" & pObj.broker_id.Replace("\", "\\").Replace("'", "''") & "';"
 
-                            tmpDT1 = ""
-                            tmpDT1 = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                            sqlStartTime = ""
+                            sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
 
                             'Ask Old TSS
                             Using MySQLConn2 As New OnlineAsset.Libraries.Database.MySQLConnector(Me.strDB_USERNAME, Me.strDB_PASSWORD, Me.strDB_HTML5_IP)
-                                Using dt2 As DataTable = MySQLConn2.ExecuteToDataTable(Me.strDB_HTML5_NAME, tmpBrokerId)
+                                Using dt2 As DataTable = MySQLConn2.ExecuteToDataTable(Me.strDB_HTML5_NAME, sSQL)
                                     If (dt2 IsNot Nothing AndAlso dt2.Rows.Count > 0) Then
                                         For Each dr2 As DataRow In dt2.Rows
                                             isFoundMap = True
@@ -466,7 +466,7 @@ EndProcess:
                                 End Using
                             End Using
 
-                            logDesc.Append(_biz.SQL_Log(tmpDT1, Me.strDB_HTML5_NAME, tmpBrokerId))
+                            logDesc.Append(_biz.SQL_Log(sqlStartTime, Me.strDB_HTML5_NAME, sSQL))
                             logDesc.AppendLine()
 
                             If isFoundMap = False Then

@@ -23,7 +23,7 @@ Partial Public Class RequestCommand
         Dim oListSymbolDisplayAtoAtc As New List(Of GetBuySellSymbolDisplayAtoAtcItem)
         Dim oDicSymbolDisplayAtoAtcCache As Dictionary(Of String, GetBuySellSymbolDisplayAtoAtcItem) = Nothing
         Dim oListSpreadPrice As New List(Of SpreadPrice)
-        Dim oResultSymbolDisplayAtoAtc As GetSymbolDataBuySell = Nothing
+        Dim oResultSymbolData As GetSymbolDataBuySell = Nothing
         Dim sCacheSymbolDisplayAtoAtcKey As String = ""
         Dim strKey As String = ""
         Dim arr_key() As String = Nothing
@@ -36,7 +36,7 @@ Partial Public Class RequestCommand
         ' The response uses second precision. The millisecond value below is kept separately for
         ' the duration log.
         oResult.start_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss", oGlobalCulture)
-        Dim backupSQLText As String = ""
+        Dim sqlStartTime As String = ""
         start_datetime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
         sbLog.Append("Method: " & System.Reflection.MethodBase.GetCurrentMethod().Name)
         sbLog.AppendLine()
@@ -82,8 +82,8 @@ Partial Public Class RequestCommand
                             sbSQL.Append("from ref_sc;")
 
                             sqlText = sbSQL.ToString.Trim
-                            backupSQLText = ""
-                            backupSQLText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                            sqlStartTime = ""
+                            sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                             Using dt As DataTable = oSQL.ExecuteToDataTable(strDB_PRS_NAME, sqlText)
 
                                 If dt IsNot Nothing Then
@@ -110,7 +110,7 @@ Partial Public Class RequestCommand
                                     End If
                                 End If
                             End Using
-                            sbLog.Append(_biz.SQL_Log(backupSQLText, strDB_PRS_NAME, sqlText))
+                            sbLog.Append(_biz.SQL_Log(sqlStartTime, strDB_PRS_NAME, sqlText))
                             sbLog.AppendLine()
                             ' 14400 seconds is an absolute four-hour expiry with no sliding
                             ' renewal. The SQL log line above is written only when the cache is
@@ -138,8 +138,8 @@ Partial Public Class RequestCommand
                             sbSQL.Append("where feature_id='48' and name='TEXT_DISPLAY_ATO_ATC';")
 
                             sqlText = sbSQL.ToString.Trim
-                            backupSQLText = ""
-                            backupSQLText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                            sqlStartTime = ""
+                            sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                             Using dtx As DataTable = oSQLNewCustomer.ExecuteToDataTable(strDB_NEWCUSTOMER_NAME, sqlText)
 
                                 If dtx IsNot Nothing Then
@@ -164,9 +164,9 @@ Partial Public Class RequestCommand
                                                     If arr_key(i).Trim <> "" Then
                                                         arrFields = Split(arr_key(i).Trim, ";", -1, CompareMethod.Text)
 
-                                                        Dim data_to_s As New GetBuySellSymbolDisplayAtoAtcItem
+                                                        Dim oDisplayAtoAtcItem As New GetBuySellSymbolDisplayAtoAtcItem
 
-                                                        With data_to_s
+                                                        With oDisplayAtoAtcItem
                                                             .status_code = arrFields(0).Trim.ToUpper
                                                             .wording = arrFields(1).Trim
                                                             If arrFields(2).Trim = "1" Then
@@ -180,7 +180,7 @@ Partial Public Class RequestCommand
 
                                                             ' Duplicate status codes keep the first entry.
                                                             If Not oDicSymbolDisplayAtoAtcCache.ContainsKey(.status_code) Then
-                                                                oDicSymbolDisplayAtoAtcCache.Add(.status_code, data_to_s)
+                                                                oDicSymbolDisplayAtoAtcCache.Add(.status_code, oDisplayAtoAtcItem)
                                                             End If
                                                         End With
                                                     End If
@@ -191,7 +191,7 @@ Partial Public Class RequestCommand
                                     End If
                                 End If
                             End Using
-                            sbLog.Append(_biz.SQL_Log(backupSQLText, strDB_NEWCUSTOMER_NAME, sqlText))
+                            sbLog.Append(_biz.SQL_Log(sqlStartTime, strDB_NEWCUSTOMER_NAME, sqlText))
                             sbLog.AppendLine()
                             If oDicSymbolDisplayAtoAtcCache IsNot Nothing Then
                                 HttpContext.Current.Cache.Insert(sCacheSymbolDisplayAtoAtcKey, oDicSymbolDisplayAtoAtcCache, Nothing, DateTime.Now.AddSeconds(dblCacheSecond), TimeSpan.Zero)
@@ -210,8 +210,8 @@ Partial Public Class RequestCommand
                         ' whether the projected open price is kept.
                         sSQLUpdateDateTime = _biz.GetMaxPreOpenTimePrsNew(oSQL)
 
-                        oResultSymbolDisplayAtoAtc = New GetSymbolDataBuySell
-                        oResultSymbolDisplayAtoAtc.display_ato_atc = oListSymbolDisplayAtoAtc
+                        oResultSymbolData = New GetSymbolDataBuySell
+                        oResultSymbolData.display_ato_atc = oListSymbolDisplayAtoAtc
 
                         sbSQL.Length = 0
                         sbSQL.Append("select SysCtrlCode ")
@@ -221,8 +221,8 @@ Partial Public Class RequestCommand
                         sbSQL.Append("limit 1;")
 
                         sqlText = sbSQL.ToString.Trim
-                        backupSQLText = ""
-                        backupSQLText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                        sqlStartTime = ""
+                        sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                         Using dtx As DataTable = oSQL.ExecuteToDataTable(strDB_PRS_NAME, sqlText)
 
                             If dtx IsNot Nothing Then
@@ -230,18 +230,18 @@ Partial Public Class RequestCommand
                                     For Each dr As DataRow In dtx.Rows
                                         ' The code is used as read, so it finds a description only
                                         ' if it matches an upper-cased key exactly.
-                                        oResultSymbolDisplayAtoAtc.status_code = CStr(dr("SysCtrlCode"))
+                                        oResultSymbolData.status_code = CStr(dr("SysCtrlCode"))
 
                                         If oDicBuySellMarketStatusCache IsNot Nothing Then
-                                            If oDicBuySellMarketStatusCache.ContainsKey(oResultSymbolDisplayAtoAtc.status_code) Then
-                                                oResultSymbolDisplayAtoAtc.status_description = oDicBuySellMarketStatusCache(oResultSymbolDisplayAtoAtc.status_code)
+                                            If oDicBuySellMarketStatusCache.ContainsKey(oResultSymbolData.status_code) Then
+                                                oResultSymbolData.status_description = oDicBuySellMarketStatusCache(oResultSymbolData.status_code)
                                             End If
                                         End If
                                     Next
                                 End If
                             End If
                         End Using
-                        sbLog.Append(_biz.SQL_Log(backupSQLText, strDB_PRS_NAME, sqlText))
+                        sbLog.Append(_biz.SQL_Log(sqlStartTime, strDB_PRS_NAME, sqlText))
                         sbLog.AppendLine()
                         sbSQL.Length = 0
                         sbSQL.Append("select s.share as symbol, l.avgprice as avg, (l.excprice-l.priorcloseprice)as chg, l.percentchange as pchg, l.priorcloseprice as prev, s.secnum as secnum, ")
@@ -259,8 +259,8 @@ Partial Public Class RequestCommand
                         sbSQL.Append("where l.share='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(If(sSymbol, "")) & "' and s.delist<>'D' and s.npg='';")
 
                         sqlText = sbSQL.ToString.Trim
-                        backupSQLText = ""
-                        backupSQLText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                        sqlStartTime = ""
+                        sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                         Using dt As DataTable = oSQL.ExecuteToDataTable(strDB_PRS_NAME, sqlText)
 
                             ' With no matching row, the call ends with status False. The jump
@@ -271,7 +271,7 @@ Partial Public Class RequestCommand
                                 ' object, so the last row wins.
                                 For Each dr As DataRow In dt.Rows
 
-                                    With oResultSymbolDisplayAtoAtc
+                                    With oResultSymbolData
 
                                         If Not IsDBNull(dr("symbol")) Then
                                             .symbol = dr("symbol").ToString.Trim
@@ -361,7 +361,7 @@ Partial Public Class RequestCommand
                                         ' A new object is made for each row, so levels from an
                                         ' earlier row never leak into this one. Levels that are
                                         ' NULL in the database keep their type defaults.
-                                        oResultSymbolDisplayAtoAtc.bid_offers = New GetBidOffDataBuySell
+                                        oResultSymbolData.bid_offers = New GetBidOffDataBuySell
 
                                         With .bid_offers
 
@@ -410,7 +410,7 @@ Partial Public Class RequestCommand
                                 GoTo breakout
                             End If
                         End Using
-                        sbLog.Append(_biz.SQL_Log(backupSQLText, strDB_PRS_NAME, sqlText))
+                        sbLog.Append(_biz.SQL_Log(sqlStartTime, strDB_PRS_NAME, sqlText))
                         sbLog.AppendLine()
                         ' Tick-size bands as parallel arrays: band i runs from spreadList(i) to
                         ' pointList(i) with tick tickList(i). For example, 2.00 to 4.99 uses a
@@ -437,12 +437,12 @@ Partial Public Class RequestCommand
                             End With
                             oListSpreadPrice.Add(item)
                         Next
-                        oResultSymbolDisplayAtoAtc.spread_price = oListSpreadPrice
+                        oResultSymbolData.spread_price = oListSpreadPrice
 
                     End Using
                 End Using
 
-                oResult.data = oResultSymbolDisplayAtoAtc
+                oResult.data = oResultSymbolData
                 oResult.status = True
                 oResult.msg = "Success"
 

@@ -36,7 +36,6 @@ Namespace solveRen
 
         Public Function SavePushAccount(ByVal Param As String, Optional ByVal URL As String = "") As String
 
-            Dim siResult As String = ""
             Dim strAuthenKey As String = ""
             Dim oSendData As New System.Text.StringBuilder()
             Dim strDataRespond As String = ""
@@ -141,8 +140,7 @@ Namespace solveRen
 lnFinal:
             oResult.end_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss", oGlobalCulture)
 
-            siResult = EncryptData(oResult)
-            SavePushAccount = siResult
+            SavePushAccount = EncryptData(oResult)
             Exit Function
         End Function
 
@@ -203,14 +201,14 @@ lnFinal:
         Private Function Get_API_URL(ByVal broker_id As String) As String
             Dim strResult As String = ""
             Dim strFinalResult As String = ""
-            Dim oGetMobileNoRes As Dictionary(Of String, String) = Nothing
+            Dim oBrokerApiUrls As Dictionary(Of String, String) = Nothing
             Dim strKey As String = "Cahce_API_BUY_SELL_URL"
 
 
             Try
                 Dim strSql As String = ""
-                oGetMobileNoRes = System.Web.HttpContext.Current.Cache(strKey)
-                If oGetMobileNoRes Is Nothing Then
+                oBrokerApiUrls = System.Web.HttpContext.Current.Cache(strKey)
+                If oBrokerApiUrls Is Nothing Then
 
                     Using oDB As New MySQLConnector(strDB_USERNAME, strDB_PASSWORD, strDB_HTML5_IP)
                         strSql = "select broker_id_set as broker_id, url_path from tbl_trans_efintrade_type where group_id='2' ;"
@@ -218,26 +216,26 @@ lnFinal:
                             If Not oDT Is Nothing Then
                                 If oDT.Rows.Count > 0 Then
                                     For Each row As System.Data.DataRow In oDT.Rows
-                                        If oGetMobileNoRes Is Nothing Then
-                                            oGetMobileNoRes = New Dictionary(Of String, String)
+                                        If oBrokerApiUrls Is Nothing Then
+                                            oBrokerApiUrls = New Dictionary(Of String, String)
                                         End If
                                         strFinalResult = _biz.DecodeFromAdminWebSite(row("url_path"))
-                                        If oGetMobileNoRes.ContainsKey(row("broker_id")) = False Then
-                                            oGetMobileNoRes.Add(row("broker_id"), strFinalResult)
+                                        If oBrokerApiUrls.ContainsKey(row("broker_id")) = False Then
+                                            oBrokerApiUrls.Add(row("broker_id"), strFinalResult)
                                         End If
                                     Next
                                 End If
                             End If
                         End Using
 
-                        If oGetMobileNoRes IsNot Nothing Then
-                            System.Web.HttpContext.Current.Cache.Insert(strKey, oGetMobileNoRes, Nothing, System.DateTime.Now.AddMinutes(5), System.TimeSpan.Zero)
+                        If oBrokerApiUrls IsNot Nothing Then
+                            System.Web.HttpContext.Current.Cache.Insert(strKey, oBrokerApiUrls, Nothing, System.DateTime.Now.AddMinutes(5), System.TimeSpan.Zero)
                         End If
                     End Using
                 End If
-                If oGetMobileNoRes IsNot Nothing Then
-                    If oGetMobileNoRes.ContainsKey(broker_id) Then
-                        strResult = oGetMobileNoRes(broker_id)
+                If oBrokerApiUrls IsNot Nothing Then
+                    If oBrokerApiUrls.ContainsKey(broker_id) Then
+                        strResult = oBrokerApiUrls(broker_id)
                     End If
                 End If
 
@@ -248,9 +246,9 @@ lnFinal:
         End Function
         Private Function SortInfoChart(ByVal y As InfoChart, ByVal x As InfoChart) As Integer
             Try
-                Dim oy As New Decimal(x.value) 'definition a decimal variable
-                Dim ox As New Decimal(y.value) 'definition a decimal variable
-                Dim result As Integer = oy.CompareTo(ox) 'The CompareTo() Method 
+                Dim decX As New Decimal(x.value) 'definition a decimal variable
+                Dim decY As New Decimal(y.value) 'definition a decimal variable
+                Dim result As Integer = decX.CompareTo(decY) 'The CompareTo() Method 
                 If result <> 0 Then
                     Return result
                 Else

@@ -175,10 +175,10 @@ Partial Public Class RequestCommand
     End Function
 
     Private Function HexStringToByteArray(ByVal data As String) As Byte()
-        Dim str As String = ""
-        Dim number As Integer = 0
-        Dim str1 As String = ""
-        Dim number1 As Integer = 0
+        Dim strHigh As String = ""
+        Dim highNibble As Integer = 0
+        Dim strLow As String = ""
+        Dim lowNibble As Integer = 0
         Dim bytes() As Byte = Nothing
         Try
             If (data Is Nothing) Then
@@ -189,11 +189,11 @@ Partial Public Class RequestCommand
                 Dim length As Integer = data.Length
                 ReDim bytes(length / 2 - 1)
                 For i As Integer = 0 To length - 1 Step 2
-                    str = data.Substring(i, 1)
-                    number = Convert.ToInt32(str, 16)
-                    str1 = data.Substring(i + 1, 1)
-                    number1 = Convert.ToInt32(str1, 16)
-                    bytes(i / 2) = (number << 4) + number1
+                    strHigh = data.Substring(i, 1)
+                    highNibble = Convert.ToInt32(strHigh, 16)
+                    strLow = data.Substring(i + 1, 1)
+                    lowNibble = Convert.ToInt32(strLow, 16)
+                    bytes(i / 2) = (highNibble << 4) + lowNibble
                 Next
             End If
         Catch ex As Exception
@@ -282,7 +282,7 @@ Partial Public Class RequestCommand
                     End If
 
                     If (str_useSecurityProtocalRequest = "Y") Then
-                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                     End If
 
 
@@ -381,7 +381,7 @@ Partial Public Class RequestCommand
         str_useSecurityProtocalRequest = Me._biz.strUseSecurityProtocalRequest
 
         oRet.start_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss", oGlobalCulture)
-        Dim currMethod As String = ""
+        Dim sqlStartTime As String = ""
         Dim currDateTime As String = ""
         Dim sb_DurationsLogging As New StringBuilder
         currDateTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
@@ -432,7 +432,7 @@ Partial Public Class RequestCommand
                     End If
 
                     If (str_useSecurityProtocalRequest = "Y") Then
-                        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                     End If
 
                     If (requestParam.client_version <> "") Then
@@ -440,8 +440,8 @@ Partial Public Class RequestCommand
                         Dim strSQL As String = ""
                         Dim hasResult As Boolean = False
                         strSQL = "select broker_id_efintrade, url_path from tbl_trans_efintrade_type where group_id='2' and broker_id_set='" & requestParam.broker_id.Replace("\", "\\").Replace("'", "''") & "';"
-                        currMethod = ""
-                        currMethod = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                        sqlStartTime = ""
+                        sqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                         Using oDB As New MySQLConnector(Me.strDB_USERNAME, Me.strDB_PASSWORD, Me.strDB_HTML5_IP)
                             Using poTable As DataTable = oDB.ExecuteToDataTable(Me.strDB_HTML5_NAME, strSQL)
                                 If Not (poTable Is Nothing) AndAlso poTable.Rows.Count > 0 Then
@@ -453,7 +453,7 @@ Partial Public Class RequestCommand
                                 End If
                             End Using
                         End Using
-                        sb_DurationsLogging.Append(Me._biz.SQL_Log(currMethod, Me.strDB_HTML5_NAME, strSQL))
+                        sb_DurationsLogging.Append(Me._biz.SQL_Log(sqlStartTime, Me.strDB_HTML5_NAME, strSQL))
                         sb_DurationsLogging.AppendLine()
                         If hasResult = False Then
                             strBrokerId = Me._biz.GetBrokerIdForSTI(requestParam.broker_id)
@@ -506,8 +506,8 @@ Partial Public Class RequestCommand
                         url = Me.Get_API_URL(requestParam.broker_id)
                     End If
 
-                    Dim _callback As RequestInfoItem = New RequestInfoItem()
-                    _callback = _biz.GetRequestInfo()
+                    Dim requestInfo As RequestInfoItem = New RequestInfoItem()
+                    requestInfo = _biz.GetRequestInfo()
 
                     Dim oParam As New LogoutParam
                     With oParam
@@ -518,8 +518,8 @@ Partial Public Class RequestCommand
                             .DeviceId = Me.EncryptDataToAES(requestParam.device_id, True)
                             .DeviceModel = Me.EncryptDataToAES(requestParam.device_model, True)
                             .DeviceName = Me.EncryptDataToAES(requestParam.device_name, True)
-                            .LocalIp = Me.EncryptDataToAES(_callback.http_client_ip, True)
-                            .UserAgent = _callback.user_agent
+                            .LocalIp = Me.EncryptDataToAES(requestInfo.http_client_ip, True)
+                            .UserAgent = requestInfo.user_agent
                         End With
                     End With
 
@@ -578,10 +578,10 @@ Label_Return:
         _returnBro = EncryptData(oRet)
 
 
-        Dim diff_timeLogin As Double = (CType(Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture), Date) - CType(currDateTime, Date)).TotalMilliseconds
-        sb_DurationsLogging.Append("FullMethodDurations: " & diff_timeLogin & "ms")
+        Dim methodDurations As Double = (CType(Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture), Date) - CType(currDateTime, Date)).TotalMilliseconds
+        sb_DurationsLogging.Append("FullMethodDurations: " & methodDurations & "ms")
         sb_DurationsLogging.AppendLine()
-        Me._biz.WriteDebugLog(sb_DurationsLogging.ToString.Trim, diff_timeLogin)
+        Me._biz.WriteDebugLog(sb_DurationsLogging.ToString.Trim, methodDurations)
 
         Return _returnBro
     End Function
