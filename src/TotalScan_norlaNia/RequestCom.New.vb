@@ -28,7 +28,7 @@ Partial Public Class RequestCommand
         Dim strSymbol As String = ""
         Dim tt As New top_turn
         Dim tt_list As Dictionary(Of String, top_turn) = Nothing
-        Dim tt_list2 As Dictionary(Of String, String) = Nothing
+        Dim tt_matched As Dictionary(Of String, String) = Nothing
         Dim strQueryLogTime As String = ""
         Dim strCurrentTime As String = ""
         Dim objSQLLog As New StringBuilder
@@ -44,7 +44,7 @@ Partial Public Class RequestCommand
             strSymbol = _biz.GetStartSymbolFromSU_ExDW(conprs)
             result.scan_id = criteria.top_turnaround_stock
             tt_list = New Dictionary(Of String, top_turn)
-            tt_list2 = New Dictionary(Of String, String)
+            tt_matched = New Dictionary(Of String, String)
             objCmd.Length = 0
             objCmd.Append("select dp.share,max(dp.timestamp)as timestamp ")
             objCmd.Append("FROM daily_price as dp ")
@@ -144,7 +144,7 @@ Partial Public Class RequestCommand
                 objCmd.Append("FROM daily_indicator ")
                 ' A symbol is kept only if it has an indicator row dated exactly at the returned
                 ' timestamp. There is no GROUP BY, so two rows for one symbol on that date would
-                ' make tt_list2.Add throw.
+                ' make tt_matched.Add throw.
                 objCmd.Append("WHERE symbol in(" & strSymbol & ") and  sma10 > sma20 and timestamp = '" & GetMaxTimstampTechnical(contech) & "'")
                 strQuery = objCmd.ToString().Trim()
                 strSymbol = ""
@@ -161,7 +161,7 @@ Partial Public Class RequestCommand
                                         If Not IsDBNull(dr2("sma10")) Then .sma10 = Math.Round(dr2("sma10"), 3)
                                         If Not IsDBNull(dr2("sma20")) Then .sma20 = Math.Round(dr2("sma20"), 3)
 
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -175,9 +175,9 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_TECHNICAL_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                ' tt_list2 holds the symbols this stage matched. Its Add throws if a symbol is
+                ' tt_matched holds the symbols this stage matched. Its Add throws if a symbol is
                 ' already a key, so any duplicate row ends the whole scan in the Catch.
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '3.PER Ratio > 0
@@ -200,7 +200,7 @@ Partial Public Class RequestCommand
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
                                         If Not IsDBNull(dr2("pe")) Then .pe = dr2("pe").ToString.Trim()
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -211,7 +211,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_PSIMS_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '4.CFO/4Q >0
@@ -219,7 +219,7 @@ Partial Public Class RequestCommand
                 objCmd.Length = 0
                 objCmd.Append("SELECT fgs.symbol, fgs.compare_value ")
                 objCmd.Append("FROM f_score_g_score_detail fgs ")
-                ' GROUP BY gives one row per symbol, so tt_list2.Add cannot see the same symbol
+                ' GROUP BY gives one row per symbol, so tt_matched.Add cannot see the same symbol
                 ' twice within this stage. compare_value then comes from any one of the grouped
                 ' rows.
                 objCmd.Append("WHERE fgs.symbol in(" + strSymbol + ") and fgs.type_id = 3 and fgs.compare_value > 0 ")
@@ -236,7 +236,7 @@ Partial Public Class RequestCommand
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
                                         If Not IsDBNull(dr2("compare_value")) Then .cfo_4_quarter = Math.Round(dr2("compare_value"), 3)
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -247,7 +247,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_REFERENCE_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '5.EPS increasing
@@ -270,7 +270,7 @@ Partial Public Class RequestCommand
                             For Each dr2 As DataRow In dt2.Rows
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -281,7 +281,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_REFERENCE_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '6.Revenue increasing
@@ -304,7 +304,7 @@ Partial Public Class RequestCommand
                             For Each dr2 As DataRow In dt2.Rows
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -315,7 +315,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_REFERENCE_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '7.FY EVAL > 1 ZACKS r4
@@ -338,7 +338,7 @@ Partial Public Class RequestCommand
                             For Each dr2 As DataRow In dt2.Rows
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -349,7 +349,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_REFERENCE_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '8.FY1 Est r4
@@ -371,7 +371,7 @@ Partial Public Class RequestCommand
                             For Each dr2 As DataRow In dt2.Rows
                                 If tt_list.ContainsKey(dr2("symbol")) Then
                                     With tt_list.Item(dr2("symbol"))
-                                        tt_list2.Add(dr2("symbol"), dr2("symbol"))
+                                        tt_matched.Add(dr2("symbol"), dr2("symbol"))
                                     End With
                                 End If
                             Next
@@ -382,7 +382,7 @@ Partial Public Class RequestCommand
                 objSQLLog.Append(_biz.SQL_Log(strQueryLogTime, _biz.strDB_REFERENCE_NAME, strQuery))
                 objSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(tt_list, tt_list2)
+                RemoveNonDuplicateKeys(tt_list, tt_matched)
             End If
 
             '11.Favorite stock

@@ -43,9 +43,9 @@ Partial Public Class RequestCommand
         Dim strSQL As String = ""
         Dim sb As New StringBuilder
 
-        Dim objBaas As New top_dca
+        Dim objDca As New top_dca
         Dim objSymbol As Dictionary(Of String, top_dca) = Nothing
-        Dim objSymbolStaff As Dictionary(Of String, String) = Nothing
+        Dim objSymbolMatched As Dictionary(Of String, String) = Nothing
 
         Dim dateTime_Start As String = ""
         Dim timestamp As String = ""
@@ -66,7 +66,7 @@ Partial Public Class RequestCommand
             strSymbolList = _biz.GetStartSymbolFromSU_SET50(conprs)
             objResult.scan_id = criteria.top_dca_dollar_cost_average
             objSymbol = New Dictionary(Of String, top_dca)
-            objSymbolStaff = New Dictionary(Of String, String)
+            objSymbolMatched = New Dictionary(Of String, String)
 
             sb.Length = 0
             sb.Append("select dp.share,max(dp.timestamp)as timestamp ")
@@ -110,8 +110,8 @@ Partial Public Class RequestCommand
                     If dr_prs IsNot Nothing Then
                         If dr_prs.Rows.Count > 0 Then
                             For Each row_prs As DataRow In dr_prs.Rows
-                                objBaas = New top_dca
-                                With objBaas
+                                objDca = New top_dca
+                                With objDca
                                     If Not IsDBNull(row_prs("symbol")) Then
                                         .symbol = row_prs("symbol").ToString.Trim
                                     End If
@@ -170,7 +170,7 @@ Partial Public Class RequestCommand
 
                                     ' Dictionary.Add throws on a repeated symbol, which sends the
                                     ' whole call to the Catch with no symbols returned.
-                                    objSymbol.Add(.symbol, objBaas)
+                                    objSymbol.Add(.symbol, objDca)
                                 End With
                             Next
                             ' Only symbols that matched a listing row go on to the cash-flow
@@ -215,9 +215,9 @@ Partial Public Class RequestCommand
                                         End If
                                     End With
                                     ' Dictionary.Add throws if the key is present, so
-                                    ' objSymbolStaff must not still hold this symbol from an
+                                    ' objSymbolMatched must not still hold this symbol from an
                                     ' earlier stage when this line runs.
-                                    objSymbolStaff.Add(row_ref("symbol"), row_ref("symbol"))
+                                    objSymbolMatched.Add(row_ref("symbol"), row_ref("symbol"))
                                 End If
                             Next
                             strSymbolList = "'" & dr_ref.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(acc, item) acc & "','" & item) & "'"
@@ -229,8 +229,8 @@ Partial Public Class RequestCommand
                 strSQLLog.AppendLine()
 
                 ' Runs only when this stage ran. Its input is the matches collected in
-                ' objSymbolStaff.
-                RemoveNonDuplicateKeys(objSymbol, objSymbolStaff)
+                ' objSymbolMatched.
+                RemoveNonDuplicateKeys(objSymbol, objSymbolMatched)
             End If
 
             'check symbol from ref
@@ -256,7 +256,7 @@ Partial Public Class RequestCommand
                                             .cfo_4_quarter = Math.Round(row_ref("compare_value"), 3)
                                         End If
                                     End With
-                                    objSymbolStaff.Add(row_ref("symbol"), row_ref("symbol"))
+                                    objSymbolMatched.Add(row_ref("symbol"), row_ref("symbol"))
                                 End If
                             Next
                             strSymbolList = "'" & dr_ref.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(acc, item) acc & "','" & item) & "'"
@@ -267,7 +267,7 @@ Partial Public Class RequestCommand
                 strSQLLog.Append(_biz.SQL_Log(dateTime_Start, _biz.strDB_REFERENCE_NAME, strSQL))
                 strSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(objSymbol, objSymbolStaff)
+                RemoveNonDuplicateKeys(objSymbol, objSymbolMatched)
             End If
 
             'check symbol from ref
@@ -293,7 +293,7 @@ Partial Public Class RequestCommand
                                             .cfo_4_quarter = Math.Round(row_ref("compare_value"), 3)
                                         End If
                                     End With
-                                    objSymbolStaff.Add(row_ref("symbol"), row_ref("symbol"))
+                                    objSymbolMatched.Add(row_ref("symbol"), row_ref("symbol"))
                                 End If
                             Next
                             strSymbolList = "'" & dr_ref.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(acc, item) acc & "','" & item) & "'"
@@ -304,7 +304,7 @@ Partial Public Class RequestCommand
                 strSQLLog.Append(_biz.SQL_Log(dateTime_Start, _biz.strDB_REFERENCE_NAME, strSQL))
                 strSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(objSymbol, objSymbolStaff)
+                RemoveNonDuplicateKeys(objSymbol, objSymbolMatched)
             End If
 
             If strSymbolList <> "" Then
@@ -336,9 +336,9 @@ Partial Public Class RequestCommand
                                             .sma30 = Math.Round(row_tech("sma30"), 3)
                                         End If
                                     End With
-                                    ' The same Add rule holds here: objSymbolStaff must not still
+                                    ' The same Add rule holds here: objSymbolMatched must not still
                                     ' hold the symbol from the cash-flow stages.
-                                    objSymbolStaff.Add(row_tech("symbol"), row_tech("symbol"))
+                                    objSymbolMatched.Add(row_tech("symbol"), row_tech("symbol"))
                                 End If
                             Next
                             strSymbolList = "'" & dr_tech.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(acc, item) acc & "','" & item) & "'"
@@ -349,7 +349,7 @@ Partial Public Class RequestCommand
                 strSQLLog.Append(_biz.SQL_Log(dateTime_Start, _biz.strDB_TECHNICAL_NAME, strSQL))
                 strSQLLog.AppendLine()
 
-                RemoveNonDuplicateKeys(objSymbol, objSymbolStaff)
+                RemoveNonDuplicateKeys(objSymbol, objSymbolMatched)
             End If
 
             If strSymbolList <> "" Then

@@ -35,13 +35,13 @@ Namespace TotalScan_norlaNia
             Dim dtTimestamp As String = ""
             Dim runningfrom As String = ""
 
-            Dim log24 As New System.Text.StringBuilder
+            Dim sbLog As New System.Text.StringBuilder
             Dim _dtStartMethod As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
 
-            log24.Append("Method: " & System.Reflection.MethodBase.GetCurrentMethod().Name)
-            log24.AppendLine()
-            log24.Append("Screen: Total Scan")
-            log24.AppendLine()
+            sbLog.Append("Method: " & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            sbLog.AppendLine()
+            sbLog.Append("Screen: Total Scan")
+            sbLog.AppendLine()
 
             Try
 
@@ -75,8 +75,8 @@ Namespace TotalScan_norlaNia
                 End Using
 
                 '========== get log Activity Detail ==========
-                log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PRS_NAME, strSql))
-                log24.AppendLine()
+                sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PRS_NAME, strSql))
+                sbLog.AppendLine()
 
                 ' An empty list means no symbol passed the previous step, so this and every later
                 ' step is skipped.
@@ -166,8 +166,8 @@ Namespace TotalScan_norlaNia
                         End If
 
                         '========== get log Activity Detail ==========
-                        log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PRS_NAME, strSql))
-                        log24.AppendLine()
+                        sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PRS_NAME, strSql))
+                        sbLog.AppendLine()
                     End Using
 
                 End If
@@ -213,8 +213,8 @@ Namespace TotalScan_norlaNia
                     End Using
 
                     '========== get log Activity Detail ==========
-                    log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_REFERENCE_NAME, strSql))
-                    log24.AppendLine()
+                    sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_REFERENCE_NAME, strSql))
+                    sbLog.AppendLine()
                     RemoveNonDuplicateKeys(oList, ohideitem)
 
                 End If
@@ -247,8 +247,8 @@ Namespace TotalScan_norlaNia
                     End Using
 
                     '========== get log Activity Detail ==========
-                    log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_REFERENCE_NAME, strSql))
-                    log24.AppendLine()
+                    sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_REFERENCE_NAME, strSql))
+                    sbLog.AppendLine()
                     RemoveNonDuplicateKeys(oList, ohideitem)
 
                 End If
@@ -292,8 +292,8 @@ Namespace TotalScan_norlaNia
                     End Using
 
                     '========== get log Activity Detail ==========
-                    log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_TECHNICAL_NAME, strSql))
-                    log24.AppendLine()
+                    sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_TECHNICAL_NAME, strSql))
+                    sbLog.AppendLine()
                     RemoveNonDuplicateKeys(oList, ohideitem)
 
                 End If
@@ -327,8 +327,8 @@ Namespace TotalScan_norlaNia
                     End Using
 
                     '========== get log Activity Detail ==========
-                    log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PSIMS_NAME, strSql))
-                    log24.AppendLine()
+                    sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_PSIMS_NAME, strSql))
+                    sbLog.AppendLine()
                     RemoveNonDuplicateKeys(oList, ohideitem)
 
                 End If
@@ -362,8 +362,8 @@ Namespace TotalScan_norlaNia
                     End Using
 
                     '========== get log Activity Detail ==========
-                    log24.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_HTML5_NAME, strSql))
-                    log24.AppendLine()
+                    sbLog.Append(_biz.SQL_Log(dtTimestamp, _biz.strDB_HTML5_NAME, strSql))
+                    sbLog.AppendLine()
 
                 End If
 
@@ -382,9 +382,9 @@ Namespace TotalScan_norlaNia
             ' precision. This runs outside the Try, so the timing and log are written even after
             ' an error.
             Dim _FullMethodDurations = (CDate(Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)) - CDate(_dtStartMethod)).TotalMilliseconds
-            log24.Append("FullMethodDurations: " & _FullMethodDurations & "ms")
-            log24.AppendLine()
-            _biz.WriteDebugLog(log24.ToString.Trim(), _FullMethodDurations)
+            sbLog.Append("FullMethodDurations: " & _FullMethodDurations & "ms")
+            sbLog.AppendLine()
+            _biz.WriteDebugLog(sbLog.ToString.Trim(), _FullMethodDurations)
 
             Return newtotalscan_itemResult
         End Function

@@ -237,13 +237,11 @@ Partial Public Class RequestCommand
 						If oDT.Rows.Count > 0 Then
 							For Each oDR As DataRow In oDT.Rows
 								If oSymbols.ContainsKey(oDR("symbol")) Then
-									Dim objhrhr As hrhr = oSymbols(oDR("symbol"))
-									With objhrhr
+									With oSymbols(oDR("symbol"))
 										' Favourites only flag symbols; they never remove or add
 										' any.
 										.favorite = True
 									End With
-									objhrhr = Nothing
 								End If
 							Next
 						End If

@@ -24,10 +24,10 @@ Namespace TotalScan_norlaNia
         Public Function Top_Strong_financials_Stock(ByVal conprs As MySQLConnector, ByVal conref As MySQLConnector, ByVal contech As MySQLConnector, ByVal conhtml5 As MySQLConnector, ByVal strUserID As String) As newtotalscan_item
             Dim newscan_item As New newtotalscan_item
             Dim str_result As String = ""
-            Dim sql_up As String = ""
+            Dim strSQL As String = ""
             Dim sb As New StringBuilder
-            Dim strSQL_These As New top_strong
-            Dim Dict_These As Dictionary(Of String, top_strong) = Nothing
+            Dim oItem As New top_strong
+            Dim dictItems As Dictionary(Of String, top_strong) = Nothing
             Dim dict As Dictionary(Of String, String) = Nothing
             Dim sDebugTimeStart As String = ""
             Dim sDebugTimeEnd As String = ""
@@ -47,7 +47,7 @@ Namespace TotalScan_norlaNia
 
                 newscan_item.scan_id = criteria.top_strong_financial_stock
 
-                Dict_These = New Dictionary(Of String, top_strong)
+                dictItems = New Dictionary(Of String, top_strong)
 
                 dict = New Dictionary(Of String, String)
 
@@ -57,13 +57,13 @@ Namespace TotalScan_norlaNia
                 ' Keeps only shares with a daily price row newer than 30 days before the server's
                 ' current date, compared as a yyyy-MM-dd string.
                 sb.Append("WHERE dp.share in(" & str_result & ") and dp.timestamp>'" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and dp.symboltypeid=0 group by dp.share")
-                sql_up = sb.ToString().Trim
+                strSQL = sb.ToString().Trim
                 ' Cleared so that when no share traded in the last 30 days the string stays empty
                 ' and every later stage is skipped.
                 str_result = ""
                 Dim sNowDB As String = ""
                 sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                Using dt As DataTable = conprs.ExecuteToDataTable(_biz.strDB_PRS_NAME, sql_up)
+                Using dt As DataTable = conprs.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSQL)
                     If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
 
                         ' Aggregate throws on an empty sequence, so this is only reached with at
@@ -72,7 +72,7 @@ Namespace TotalScan_norlaNia
 
                     End If
                 End Using
-                sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_PRS_NAME, sql_up))
+                sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_PRS_NAME, strSQL))
                 sbDebug.AppendLine()
 
 
@@ -85,16 +85,16 @@ Namespace TotalScan_norlaNia
                     sb.Append("WHERE s.share in(" & str_result & ") and s.delist <> 'D' and s.npg = '' and s.share = l.share and s.secnum = l.secnum and l.avgval5 > 10000 ")
                     sb.Append("order by s.share asc")
 
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conprs.ExecuteToDataTable(_biz.strDB_PRS_NAME, sql_up)
+                    Using dt As DataTable = conprs.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
 
                             For Each dr As DataRow In dt.Rows
-                                strSQL_These = New top_strong
+                                oItem = New top_strong
 
-                                With strSQL_These
+                                With oItem
                                     If Not IsDBNull(dr.Item("symbol")) Then .symbol = dr.Item("symbol").ToString.Trim
 
                                     ' Math.Round sends an exact midpoint to the even digit by
@@ -143,10 +143,10 @@ Namespace TotalScan_norlaNia
 
                                     If Not IsDBNull(dr.Item("avgval5")) Then .avgval5 = Math.Round(dr.Item("avgval5"), 3)
 
-                                    ' Add throws if the symbol is already in Dict_These. A share
+                                    ' Add throws if the symbol is already in dictItems. A share
                                     ' with more than one matching LE row therefore ends the scan
                                     ' in the Catch below, and the result carries no symbols.
-                                    Dict_These.Add(.symbol, strSQL_These)
+                                    dictItems.Add(.symbol, oItem)
                                 End With
 
                             Next
@@ -154,7 +154,7 @@ Namespace TotalScan_norlaNia
                             str_result = "'" & dt.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(current, [next]) current + "','" + [next]) & "'"
 
                         End If
-                        sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_PRS_NAME, sql_up))
+                        sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_PRS_NAME, strSQL))
                         sbDebug.AppendLine()
                     End Using
 
@@ -169,15 +169,15 @@ Namespace TotalScan_norlaNia
                     ' Only indicator rows at the latest timestamp in the technical database count.
                     ' A share without a row for that date drops out.
                     sb.Append("WHERE symbol in(" & str_result & ") and sma5>sma10 and timestamp = '" & GetMaxTimstampTechnical(contech) & "'")
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     str_result = ""
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = contech.ExecuteToDataTable(_biz.strDB_TECHNICAL_NAME, sql_up)
+                    Using dt As DataTable = contech.ExecuteToDataTable(_biz.strDB_TECHNICAL_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         If Not IsDBNull(dr.Item("sma5")) Then .sma5 = Math.Round(dr.Item("sma5"), 3)
                                         If Not IsDBNull(dr.Item("sma10")) Then .sma10 = Math.Round(dr.Item("sma10"), 3)
                                         ' dict is not cleared in this method between stages.
@@ -195,11 +195,11 @@ Namespace TotalScan_norlaNia
 
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_TECHNICAL_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_TECHNICAL_NAME, strSQL))
                     sbDebug.AppendLine()
 
                     '//เก็บข้อมูลหุ้นที่ตรงกับ Condition และ ยังไม่เคยซ้ำกัน
-                    RemoveNonDuplicateKeys(Dict_These, dict)
+                    RemoveNonDuplicateKeys(dictItems, dict)
 
                 End If
 
@@ -216,15 +216,15 @@ Namespace TotalScan_norlaNia
                     sb.Append("group by fgs.symbol ")
                     sb.Append("order by fgs.symbol asc")
 
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     str_result = ""
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, sql_up)
+                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         If Not IsDBNull(dr.Item("compare_value")) Then .cfo_4_quarter = Math.Round(dr.Item("compare_value"), 3)
                                         dict.Add(dr.Item("symbol"), dr.Item("symbol"))
                                     End With
@@ -235,11 +235,11 @@ Namespace TotalScan_norlaNia
 
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, strSQL))
                     sbDebug.AppendLine()
 
                     '//เก็บข้อมูลหุ้นที่ตรงกับ Condition และ ยังไม่เคยซ้ำกัน
-                    RemoveNonDuplicateKeys(Dict_These, dict)
+                    RemoveNonDuplicateKeys(dictItems, dict)
                 End If
 
                 'pattern_of_day
@@ -252,15 +252,15 @@ Namespace TotalScan_norlaNia
                     sb.Append("group by tdp.share ")
                     sb.Append("order by tdp.share asc")
 
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     str_result = ""
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, sql_up)
+                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         dict.Add(dr.Item("symbol"), dr.Item("symbol"))
                                     End With
                                 End If
@@ -268,11 +268,11 @@ Namespace TotalScan_norlaNia
                             str_result = "'" & dt.AsEnumerable().Select(Function(r) r.Field(Of String)("symbol")).Aggregate(Function(current, [next]) current + "','" + [next]) & "'"
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, strSQL))
                     sbDebug.AppendLine()
 
                     '//เก็บข้อมูลหุ้นที่ตรงกับ Condition และ ยังไม่เคยซ้ำกัน
-                    RemoveNonDuplicateKeys(Dict_These, dict)
+                    RemoveNonDuplicateKeys(dictItems, dict)
                 End If
 
                 'pattern_of_day
@@ -288,15 +288,15 @@ Namespace TotalScan_norlaNia
                     sb.Append("group by tdp.share ")
                     sb.Append("order by tdp.share asc")
 
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     str_result = ""
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, sql_up)
+                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         If Not IsDBNull(dr.Item("value")) Then .percent_price_down = Math.Round(dr.Item("value"), 3)
 
                                         dict.Add(dr.Item("symbol"), dr.Item("symbol"))
@@ -308,11 +308,11 @@ Namespace TotalScan_norlaNia
 
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, strSQL))
                     sbDebug.AppendLine()
 
                     '//เก็บข้อมูลหุ้นที่ตรงกับ Condition และ ยังไม่เคยซ้ำกัน
-                    RemoveNonDuplicateKeys(Dict_These, dict)
+                    RemoveNonDuplicateKeys(dictItems, dict)
                 End If
 
                 'pattern_of_day
@@ -326,15 +326,15 @@ Namespace TotalScan_norlaNia
                     sb.Append("group by tdp.share ")
                     sb.Append("order by tdp.share asc")
 
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
                     str_result = ""
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, sql_up)
+                    Using dt As DataTable = conref.ExecuteToDataTable(_biz.strDB_REFERENCE_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         If Not IsDBNull(dr.Item("value")) Then .percent_net_buy = Math.Round(dr.Item("value"), 3)
 
                                         dict.Add(dr.Item("symbol"), dr.Item("symbol"))
@@ -346,15 +346,15 @@ Namespace TotalScan_norlaNia
 
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_REFERENCE_NAME, strSQL))
                     sbDebug.AppendLine()
 
                     '//เก็บข้อมูลหุ้นที่ตรงกับ Condition และ ยังไม่เคยซ้ำกัน
-                    RemoveNonDuplicateKeys(Dict_These, dict)
+                    RemoveNonDuplicateKeys(dictItems, dict)
                 End If
 
                 ' The favourite lookup only flags entries. It neither narrows str_result nor
-                ' removes anything from Dict_These.
+                ' removes anything from dictItems.
                 If str_result <> "" Then
                     sb.Length = 0
                     sb.Append("SELECT symbol ")
@@ -362,28 +362,28 @@ Namespace TotalScan_norlaNia
                     ' A Nothing user id is sent as an empty string. The id is escaped before it is
                     ' placed inside the quoted literal.
                     sb.Append("where user_id='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(If(strUserID, "")) & "' and symbol in(" & str_result & ") ")
-                    sql_up = sb.ToString().Trim
+                    strSQL = sb.ToString().Trim
 
                     sNowDB = ""
                     sNowDB = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
-                    Using dt As DataTable = conhtml5.ExecuteToDataTable(_biz.strDB_HTML5_NAME, sql_up)
+                    Using dt As DataTable = conhtml5.ExecuteToDataTable(_biz.strDB_HTML5_NAME, strSQL)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                             For Each dr As DataRow In dt.Rows
-                                If Dict_These.ContainsKey(dr.Item("symbol")) Then
-                                    With Dict_These(dr.Item("symbol"))
+                                If dictItems.ContainsKey(dr.Item("symbol")) Then
+                                    With dictItems(dr.Item("symbol"))
                                         .favorite = True
                                     End With
                                 End If
                             Next
                         End If
                     End Using
-                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_HTML5_NAME, sql_up))
+                    sbDebug.Append(_biz.SQL_Log(sNowDB, _biz.strDB_HTML5_NAME, strSQL))
                     sbDebug.AppendLine()
                 End If
 
-                ' Everything left in Dict_These is returned, so which shares appear depends on the
+                ' Everything left in dictItems is returned, so which shares appear depends on the
                 ' RemoveNonDuplicateKeys calls above.
-                newscan_item.symbols.AddRange(Dict_These.Values.ToList)
+                newscan_item.symbols.AddRange(dictItems.Values.ToList)
 
 
             Catch ex As Exception
@@ -396,8 +396,7 @@ Namespace TotalScan_norlaNia
             sDebugTimeEnd = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
             ' Both times were stored as text and are parsed back, giving millisecond resolution.
             ' Example: 10:00:00.120 to 10:00:01.450 gives 1330 ms.
-            Dim _ts As TimeSpan = CDate(sDebugTimeEnd) - CDate(sDebugTimeStart)
-            Dim diff As Double = _ts.TotalMilliseconds
+            Dim diff As Double = (CDate(sDebugTimeEnd) - CDate(sDebugTimeStart)).TotalMilliseconds
             sbDebug.Append("FullMethodDurations: " & diff & "ms")
             sbDebug.AppendLine()
 

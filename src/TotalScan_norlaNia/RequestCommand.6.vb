@@ -185,20 +185,20 @@ Partial Public Class RequestCommand
 
                     If Not resultSQLMain Is Nothing AndAlso resultSQLMain.Rows.Count > 0 Then
 
-                        For Each rowPEG As DataRow In resultSQLMain.Rows
+                        For Each rowData As DataRow In resultSQLMain.Rows
 
                             'check if the symbol is not same then add new symbol to object
-                            If dicSymbol.ContainsKey(rowPEG("symbol")) Then
-                                With dicSymbol(rowPEG("symbol"))
+                            If dicSymbol.ContainsKey(rowData("symbol")) Then
+                                With dicSymbol(rowData("symbol"))
 
-                                    If Not IsDBNull(rowPEG("sma5")) Then .sma5 = Math.Round(rowPEG("sma5"), 3)
-                                    If Not IsDBNull(rowPEG("sma10")) Then .sma10 = Math.Round(rowPEG("sma10"), 3)
-                                    If Not IsDBNull(rowPEG("sma30")) Then .sma30 = Math.Round(rowPEG("sma30"), 3)
+                                    If Not IsDBNull(rowData("sma5")) Then .sma5 = Math.Round(rowData("sma5"), 3)
+                                    If Not IsDBNull(rowData("sma10")) Then .sma10 = Math.Round(rowData("sma10"), 3)
+                                    If Not IsDBNull(rowData("sma30")) Then .sma30 = Math.Round(rowData("sma30"), 3)
 
                                     ' dicSymbolTemp collects the symbols matched in this stage and
                                     ' is passed with dicSymbol to RemoveNonDuplicateKeys. Add
                                     ' throws if the same symbol comes back twice.
-                                    dicSymbolTemp.Add(rowPEG("symbol"), rowPEG("symbol"))
+                                    dicSymbolTemp.Add(rowData("symbol"), rowData("symbol"))
 
                                 End With
                             End If
@@ -238,15 +238,15 @@ Partial Public Class RequestCommand
 
                     If Not resultSQLMain Is Nothing AndAlso resultSQLMain.Rows.Count > 0 Then
 
-                        For Each rowPEG As DataRow In resultSQLMain.Rows
+                        For Each rowData As DataRow In resultSQLMain.Rows
 
                             'check if the symbol is not same then add new symbol to object
-                            If dicSymbol.ContainsKey(rowPEG("symbol")) Then
-                                With dicSymbol(rowPEG("symbol"))
+                            If dicSymbol.ContainsKey(rowData("symbol")) Then
+                                With dicSymbol(rowData("symbol"))
 
-                                    If Not IsDBNull(rowPEG("compare_value")) Then .cfo_4_quarter = Math.Round(rowPEG("compare_value"), 3)
+                                    If Not IsDBNull(rowData("compare_value")) Then .cfo_4_quarter = Math.Round(rowData("compare_value"), 3)
 
-                                    dicSymbolTemp.Add(rowPEG("symbol"), rowPEG("symbol"))
+                                    dicSymbolTemp.Add(rowData("symbol"), rowData("symbol"))
 
                                 End With
                             End If
@@ -283,12 +283,12 @@ Partial Public Class RequestCommand
 
                     If Not resultSQLMain Is Nothing AndAlso resultSQLMain.Rows.Count > 0 Then
 
-                        For Each rowPEG As DataRow In resultSQLMain.Rows
+                        For Each rowData As DataRow In resultSQLMain.Rows
 
                             'check if the symbol is not same then add new symbol to object
-                            If dicSymbol.ContainsKey(rowPEG("symbol")) Then
+                            If dicSymbol.ContainsKey(rowData("symbol")) Then
 
-                                dicSymbolTemp.Add(rowPEG("symbol"), rowPEG("symbol"))
+                                dicSymbolTemp.Add(rowData("symbol"), rowData("symbol"))
 
                             End If
                         Next
@@ -322,12 +322,12 @@ Partial Public Class RequestCommand
 
                     If Not resultSQLMain Is Nothing AndAlso resultSQLMain.Rows.Count > 0 Then
 
-                        For Each rowPEG As DataRow In resultSQLMain.Rows
+                        For Each rowData As DataRow In resultSQLMain.Rows
 
                             'check if the symbol is not same then add new symbol to object
-                            If dicSymbol.ContainsKey(rowPEG("symbol")) Then
+                            If dicSymbol.ContainsKey(rowData("symbol")) Then
 
-                                dicSymbolTemp.Add(rowPEG("symbol"), rowPEG("symbol"))
+                                dicSymbolTemp.Add(rowData("symbol"), rowData("symbol"))
 
                             End If
                         Next
@@ -362,12 +362,12 @@ Partial Public Class RequestCommand
 
                     If Not resultSQLMain Is Nothing AndAlso resultSQLMain.Rows.Count > 0 Then
 
-                        For Each rowPEG As DataRow In resultSQLMain.Rows
+                        For Each rowData As DataRow In resultSQLMain.Rows
 
                             'check if the symbol is not same then add new symbol to object
-                            If dicSymbol.ContainsKey(rowPEG("symbol")) Then
+                            If dicSymbol.ContainsKey(rowData("symbol")) Then
 
-                                dicSymbolTemp.Add(rowPEG("symbol"), rowPEG("symbol"))
+                                dicSymbolTemp.Add(rowData("symbol"), rowData("symbol"))
 
                             End If
                         Next

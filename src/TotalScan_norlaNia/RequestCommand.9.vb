@@ -8,7 +8,7 @@ Namespace TotalScan_norlaNia
 Partial Public Class RequestCommand
 
 
-    Public Sub RemoveNonDuplicateKeys(Of TKey, top_dca)(ByRef dict1 As Dictionary(Of TKey, top_dca), ByRef dict2 As Dictionary(Of TKey, String))
+    Public Sub RemoveNonDuplicateKeys(Of TKey, TValue)(ByRef dict1 As Dictionary(Of TKey, TValue), ByRef dict2 As Dictionary(Of TKey, String))
         ' Trimming only happens when the counts differ; dict2 is cleared either way, so the next
         ' stage starts with an empty key list.
         If dict1.Count <> dict2.Count Then

@@ -371,9 +371,7 @@ Partial Public Class RequestCommand
                     If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                         For Each dr As DataRow In dt.Rows
                             If dicAllResults.ContainsKey(dr.Item("symbol")) Then
-                                Dim i_top_nvdr_favorite As top_nvdr = dicAllResults(dr.Item("symbol"))
-
-                                i_top_nvdr_favorite.favorite = True
+                                dicAllResults(dr.Item("symbol")).favorite = True
                             End If
                         Next
                     End If
