@@ -80,8 +80,8 @@ Public Class Data_TFEXList
         ''' child group or default symbol shows in both.
         ''' </summary>
         Public Function clone() As GetMarketDataTfexListSymbolItem
-            Dim com As New GetMarketDataTfexListSymbolItem
-            With com
+            Dim copy As New GetMarketDataTfexListSymbolItem
+            With copy
                 .deals = deals
                 .instrument_class_id = instrument_class_id
                 .is_special = is_special
@@ -104,7 +104,7 @@ Public Class Data_TFEXList
                     .default_symbols.AddRange(default_symbols.ToArray)
                 End If
             End With
-            Return com
+            Return copy
         End Function
 
     End Class

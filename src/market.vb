@@ -32,7 +32,7 @@ Public Class Market
 
             Dim oParam As New GetMarketDataParam()
 
-            Dim xmlResult As String = ""
+            Dim jsonResult As String = ""
             Dim getDataSymbol As String = ""
             Dim getChgSymbol As String = ""
             Dim getDataStartDateParam As String = ""
@@ -70,8 +70,8 @@ Public Class Market
             Dim no_chg_number As Integer = 0
             Dim up_number As Integer = 0
             Dim down_number As Integer = 0
-            Dim dblAccVal As Decimal = 0
-            Dim dblAccVol As Decimal = 0
+            Dim decAccVal As Decimal = 0
+            Dim decAccVol As Decimal = 0
             Dim dblChg As Double = 0
             Dim dblPChg As Double = 0
             Dim arrSymbolList() As String = Nothing
@@ -136,8 +136,8 @@ Public Class Market
             Dim sbInstrumentclassIdList As New System.Text.StringBuilder()
             Dim instrumentclassIdList As String = ""
 
-            Dim getStatusText As String = ""
-            Dim getSymbolStatusText As String = ""
+            Dim strSqlStartTime As String = ""
+            Dim strSymbolSqlStartTime As String = ""
 
             Dim debugstring As New System.Text.StringBuilder()
             Dim strDebugTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
@@ -326,8 +326,8 @@ Public Class Market
                                                 dblHigh = 0
                                                 dblLow = 0
                                                 dblLast = 0
-                                                dblAccVal = 0
-                                                dblAccVol = 0
+                                                decAccVal = 0
+                                                decAccVol = 0
                                                 dblChg = 0
                                                 dblPChg = 0
                                                 no_chg_number = 0
@@ -350,8 +350,8 @@ Public Class Market
                                                 strSql &= "order by TimeStamp asc "
                                                 strSql &= "limit 1;"
                                                 strSql = strSql.Trim()
-                                                getStatusText = ""
-                                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                strSqlStartTime = ""
+                                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                 Using dtOpenToday As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                     If (dtOpenToday IsNot Nothing AndAlso dtOpenToday.Rows.Count > 0) Then
                                                         For Each drOpenToday As DataRow In dtOpenToday.Rows
@@ -359,7 +359,7 @@ Public Class Market
                                                         Next
                                                     End If
                                                 End Using
-                                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                 debugstring.AppendLine()
 
                                                 'find last trading date
@@ -374,8 +374,8 @@ Public Class Market
                                                         strSql &= "order by TimeStamp asc "
                                                         strSql &= "limit 1;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtFirstStatus As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtFirstStatus IsNot Nothing AndAlso dtFirstStatus.Rows.Count > 0) Then
                                                                 For Each drFirstStatus As DataRow In dtFirstStatus.Rows
@@ -386,7 +386,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                         ' Only a first status dated today or later counts as
                                                         ' a live session. Otherwise the latest stored day is
@@ -398,8 +398,8 @@ Public Class Market
                                                                 strSql &= "where SysCtrlCode='I' or SysCtrlCode='O' "
                                                                 strSql &= "order by TimeStamp desc;"
                                                                 strSql = strSql.Trim()
-                                                                getStatusText = ""
-                                                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                                strSqlStartTime = ""
+                                                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                                 Using dtBreakStatus As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                                     If (dtBreakStatus IsNot Nothing AndAlso dtBreakStatus.Rows.Count > 0) Then
                                                                         ' Rows come newest first. An 'I' row seen before any
@@ -431,7 +431,7 @@ Public Class Market
                                                                         Next
                                                                     End If
                                                                 End Using
-                                                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                                 debugstring.AppendLine()
                                                             End If
                                                         Else
@@ -442,8 +442,8 @@ Public Class Market
                                                             ' trading date.
                                                             strSql &= "where share='SET' and symboltypeid='3' and timestamp>='" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "';"
                                                             strSql = strSql.Trim()
-                                                            getStatusText = ""
-                                                            getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                            strSqlStartTime = ""
+                                                            strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                             Using dtLatestDaily As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                                 If (dtLatestDaily IsNot Nothing AndAlso dtLatestDaily.Rows.Count > 0) Then
                                                                     For Each drLatestDaily As DataRow In dtLatestDaily.Rows
@@ -456,7 +456,7 @@ Public Class Market
                                                                     Next
                                                                 End If
                                                             End Using
-                                                            debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                            debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                             debugstring.AppendLine()
                                                         End If
                                                         strLastTradingDate = strDataTime
@@ -468,8 +468,8 @@ Public Class Market
                                                     strSql &= "from daily_price "
                                                     strSql &= "where share='SET' and symboltypeid='3' and timestamp>='" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and timestamp<='" & Now.ToString("yyyy-MM-dd") & "';"
                                                     strSql = strSql.Trim()
-                                                    getStatusText = ""
-                                                    getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                    strSqlStartTime = ""
+                                                    strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                     Using dtMaxTradeDate As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                         If (dtMaxTradeDate IsNot Nothing AndAlso dtMaxTradeDate.Rows.Count > 0) Then
                                                             For Each drMaxTradeDate As DataRow In dtMaxTradeDate.Rows
@@ -480,7 +480,7 @@ Public Class Market
                                                             Next
                                                         End If
                                                     End Using
-                                                    debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                    debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                     debugstring.AppendLine()
                                                     ' An empty strMaxTradeDate (no SET index row in the
                                                     ' last 30 days) makes CDate throw. The request then
@@ -495,8 +495,8 @@ Public Class Market
                                                         ' afternoon.
                                                         strSql &= "where share='SET' and symboltypeid='3' and timestamp>='" & Now.AddDays(-30).ToString("yyyy-MM-dd", oGlobalCulture) & "' and timestamp<'" & Now.ToString("yyyy-MM-dd") & "';"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtPrevTradeDate As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtPrevTradeDate IsNot Nothing AndAlso dtPrevTradeDate.Rows.Count > 0) Then
                                                                 For Each drPrevTradeDate As DataRow In dtPrevTradeDate.Rows
@@ -509,7 +509,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                         strLastTradingDate = strDataTime
                                                         Exit Do
@@ -521,8 +521,8 @@ Public Class Market
                                                     strSql &= "where SysCtrlCode='S' "
                                                     strSql &= "limit 1;"
                                                     strSql = strSql.Trim()
-                                                    getStatusText = ""
-                                                    getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                    strSqlStartTime = ""
+                                                    strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                     Using dtStartStatus As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                         If (dtStartStatus IsNot Nothing AndAlso dtStartStatus.Rows.Count > 0) Then
                                                             For Each drStartStatus As DataRow In dtStartStatus.Rows
@@ -533,7 +533,7 @@ Public Class Market
                                                             Next
                                                         End If
                                                     End Using
-                                                    debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                    debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                     debugstring.AppendLine()
                                                     ' Needs an 'S' row in SC. Without one strStartDate
                                                     ' stays empty, CDate throws, and the request goes to
@@ -565,8 +565,8 @@ Public Class Market
                                                     strSql = "select marketstatus, status_desc "
                                                     strSql &= "from ref_sc;"
                                                     strSql = strSql.Trim()
-                                                    getStatusText = ""
-                                                    getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                    strSqlStartTime = ""
+                                                    strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                     Using dtMarketStatus As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                         If (dtMarketStatus IsNot Nothing AndAlso dtMarketStatus.Rows.Count > 0) Then
                                                             For Each drMarketStatus As DataRow In dtMarketStatus.Rows
@@ -591,7 +591,7 @@ Public Class Market
                                                             Next
                                                         End If
                                                     End Using
-                                                    debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                    debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                     debugstring.AppendLine()
                                                     HttpContext.Current.Cache.Insert(marketMaster, getMarketStatus, Nothing, DateTime.Now.AddSeconds(masterExpireTimeout), TimeSpan.Zero)
                                                 End If
@@ -614,8 +614,8 @@ Public Class Market
                                                     strSql &= "order by TimeStamp desc "
                                                     strSql &= "limit 1;"
                                                     strSql = strSql.Trim()
-                                                    getStatusText = ""
-                                                    getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                    strSqlStartTime = ""
+                                                    strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                     Using dtStatusSC As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                         If (dtStatusSC IsNot Nothing AndAlso dtStatusSC.Rows.Count > 0) Then
                                                             For Each drStatusSC As DataRow In dtStatusSC.Rows
@@ -628,7 +628,7 @@ Public Class Market
                                                             Next
                                                         End If
                                                     End Using
-                                                    debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                    debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                     debugstring.AppendLine()
                                                 End If
 
@@ -682,18 +682,18 @@ Public Class Market
                                                         strSql &= "from SU s left join LE l on(s.secnum=l.secnum) "
                                                         strSql &= "where s.share='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(strShare) & "' and s.delist<>'D' and s.npg='';"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtStock As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtStock IsNot Nothing AndAlso dtStock.Rows.Count > 0) Then
                                                                 For Each drStock As DataRow In dtStock.Rows
                                                                     intSecnum = CInt(drStock("secnum"))
-                                                                    dblAccVal = CDec(drStock("accvalue"))
-                                                                    dblAccVol = CDec(drStock("accvolume"))
+                                                                    decAccVal = CDec(drStock("accvalue"))
+                                                                    decAccVol = CDec(drStock("accvolume"))
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                 End Select
 
@@ -707,8 +707,8 @@ Public Class Market
                                                 strSql &= "order by timestamp desc "
                                                 strSql &= "limit 1;"
                                                 strSql = strSql.Trim()
-                                                getStatusText = ""
-                                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                strSqlStartTime = ""
+                                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                 Using dtPrev As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                     If (dtPrev IsNot Nothing AndAlso dtPrev.Rows.Count > 0) Then
                                                         For Each drPrev As DataRow In dtPrev.Rows
@@ -718,7 +718,7 @@ Public Class Market
                                                         Next
                                                     End If
                                                 End Using
-                                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                 debugstring.AppendLine()
 
                                                 'last trading day price
@@ -731,8 +731,8 @@ Public Class Market
                                                 strSql &= "order by timestamp desc "
                                                 strSql &= "limit 1;"
                                                 strSql = strSql.Trim()
-                                                getStatusText = ""
-                                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                strSqlStartTime = ""
+                                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                 Using dtLastDaily As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                     If (dtLastDaily IsNot Nothing AndAlso dtLastDaily.Rows.Count > 0) Then
                                                         For Each drLastDaily As DataRow In dtLastDaily.Rows
@@ -749,22 +749,22 @@ Public Class Market
                                                                 dblLast = CDbl(drLastDaily("last"))
                                                             End If
                                                             If (drLastDaily("volumetrade") IsNot DBNull.Value) Then
-                                                                dblAccVol = CDec(drLastDaily("volumetrade"))
-                                                                If (dblAccVol <> 0) Then
+                                                                decAccVol = CDec(drLastDaily("volumetrade"))
+                                                                If (decAccVol <> 0) Then
                                                                     ' Daily volume is divided by 10 before it is
                                                                     ' reported. Example: 12345670 becomes 1234567. The
                                                                     ' zero check only skips a division that would give 0
                                                                     ' anyway.
-                                                                    dblAccVol = dblAccVol / 10
+                                                                    decAccVol = decAccVol / 10
                                                                 End If
                                                             End If
                                                             If (drLastDaily("valuetrade") IsNot DBNull.Value) Then
-                                                                dblAccVal = CDec(drLastDaily("valuetrade"))
+                                                                decAccVal = CDec(drLastDaily("valuetrade"))
                                                             End If
                                                         Next
                                                     End If
                                                 End Using
-                                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                 debugstring.AppendLine()
 
                                                 If (getDataSymbolType <> BizDLL.SymbolTypes.SymbolSET) Then
@@ -777,8 +777,8 @@ Public Class Market
                                                         strSql &= "order by timestamp asc "
                                                         strSql &= "limit 1;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtIndexOpen As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtIndexOpen IsNot Nothing AndAlso dtIndexOpen.Rows.Count > 0) Then
                                                                 For Each drIndexOpen As DataRow In dtIndexOpen.Rows
@@ -788,7 +788,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
 
                                                         ' High and low come from the newest row with traded
@@ -799,8 +799,8 @@ Public Class Market
                                                         strSql &= "order by timestamp desc "
                                                         strSql &= "limit 1;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtIndexHighLow As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtIndexHighLow IsNot Nothing AndAlso dtIndexHighLow.Rows.Count > 0) Then
                                                                 For Each drIndexHighLow As DataRow In dtIndexHighLow.Rows
@@ -813,7 +813,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                     End If
                                                 End If
@@ -826,8 +826,8 @@ Public Class Market
                                                         strSql &= "order by timestamp desc "
                                                         strSql &= "limit 1;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtIndexLast As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtIndexLast IsNot Nothing AndAlso dtIndexLast.Rows.Count > 0) Then
                                                                 For Each drIndexLast As DataRow In dtIndexLast.Rows
@@ -842,16 +842,16 @@ Public Class Market
                                                                         dblPrevall = CDbl(dblLast - drIndexLast("chg"))
                                                                     End If
                                                                     If (drIndexLast("acc_val") IsNot DBNull.Value) Then
-                                                                        dblAccVal = CDec(drIndexLast("acc_val"))
+                                                                        decAccVal = CDec(drIndexLast("acc_val"))
                                                                     End If
                                                                     If (drIndexLast("acc_vol") IsNot DBNull.Value) Then
-                                                                        dblAccVol = CDec(drIndexLast("acc_vol"))
-                                                                        If (dblAccVol <> 0) Then
+                                                                        decAccVol = CDec(drIndexLast("acc_vol"))
+                                                                        If (decAccVol <> 0) Then
                                                                             ' Index share totals are divided by 1000 before they
                                                                             ' are reported. Example: 5000000 becomes 5000. This
                                                                             ' replaces the daily-table volume read above for the
                                                                             ' same symbol.
-                                                                            dblAccVol = dblAccVol / 1000
+                                                                            decAccVol = decAccVol / 1000
                                                                         End If
                                                                     End If
                                                                     If (drIndexLast("no_chg_number") IsNot DBNull.Value) Then
@@ -875,7 +875,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                     Else
                                                         strSql = "select no_sec_adv as up_number, no_sec_nochange as no_chg_number, no_sec_decline as down_number "
@@ -896,8 +896,8 @@ Public Class Market
                                                                 strSql &= "where index_no='" & intSecnum & "' and date='" & strLastTradingDate & "' and mk_type='A';"
                                                         End Select
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtSector As DataTable = connPsims.ExecuteToDataTable(_biz.strDB_PSIMS_NAME, strSql)
                                                             If (dtSector IsNot Nothing AndAlso dtSector.Rows.Count > 0) Then
                                                                 For Each drSector As DataRow In dtSector.Rows
@@ -913,7 +913,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
                                                     End If
                                                 End If
@@ -953,8 +953,8 @@ Public Class Market
                                                     .no_chg_number = no_chg_number
                                                     .up_number = up_number
                                                     .down_number = down_number
-                                                    .acc_val = dblAccVal
-                                                    .acc_vol = dblAccVol
+                                                    .acc_val = decAccVal
+                                                    .acc_vol = decAccVol
                                                     .chg = CDbl(dblChg.ToString("#,##0.00"))
                                                     .pchg = CDbl(dblPChg.ToString("#,##0.00"))
                                                     .secnum = intSecnum
@@ -1024,8 +1024,8 @@ Public Class Market
                                                         strSql &= "group by date_sub(timestamp,interval mod(minute(timestamp)," & closePeriod & ") minute) "
                                                         strSql &= "order by timestamp asc;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtMorningClose As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtMorningClose IsNot Nothing AndAlso dtMorningClose.Rows.Count > 0) Then
                                                                 For Each drMorningClose As DataRow In dtMorningClose.Rows
@@ -1049,7 +1049,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
 
                                                         'fill break time for close
@@ -1137,8 +1137,8 @@ Public Class Market
                                                             strSql &= "group by date_sub(timestamp,interval mod(minute(timestamp)," & closePeriod & ") minute) "
                                                             strSql &= "order by timestamp asc;"
                                                             strSql = strSql.Trim()
-                                                            getStatusText = ""
-                                                            getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                            strSqlStartTime = ""
+                                                            strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                             Using dtAfternoonClose As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                                 If (dtAfternoonClose IsNot Nothing AndAlso dtAfternoonClose.Rows.Count > 0) Then
                                                                     For Each drAfternoonClose As DataRow In dtAfternoonClose.Rows
@@ -1161,7 +1161,7 @@ Public Class Market
                                                                     Next
                                                                 End If
                                                             End Using
-                                                            debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                            debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                             debugstring.AppendLine()
                                                         End If
 
@@ -1181,8 +1181,8 @@ Public Class Market
                                                         strSql &= "group by date_sub(timestamp,interval mod(minute(timestamp)," & volPeriod & ") minute) "
                                                         strSql &= "order by timestamp asc;"
                                                         strSql = strSql.Trim()
-                                                        getStatusText = ""
-                                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                        strSqlStartTime = ""
+                                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                         Using dtMorningVol As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                             If (dtMorningVol IsNot Nothing AndAlso dtMorningVol.Rows.Count > 0) Then
                                                                 For Each drMorningVol As DataRow In dtMorningVol.Rows
@@ -1206,7 +1206,7 @@ Public Class Market
                                                                 Next
                                                             End If
                                                         End Using
-                                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                         debugstring.AppendLine()
 
                                                         'fill break time for volume
@@ -1244,8 +1244,8 @@ Public Class Market
                                                             strSql &= "group by date_sub(timestamp,interval mod(minute(timestamp)," & volPeriod & ") minute) "
                                                             strSql &= "order by timestamp asc;"
                                                             strSql = strSql.Trim()
-                                                            getStatusText = ""
-                                                            getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                            strSqlStartTime = ""
+                                                            strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                             Using dtAfternoonVol As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                                                 If (dtAfternoonVol IsNot Nothing AndAlso dtAfternoonVol.Rows.Count > 0) Then
                                                                     For Each drAfternoonVol As DataRow In dtAfternoonVol.Rows
@@ -1273,7 +1273,7 @@ Public Class Market
                                                                     Next
                                                                 End If
                                                             End Using
-                                                            debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                                            debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                                             debugstring.AppendLine()
                                                         End If
                                                     End If
@@ -1342,8 +1342,8 @@ Public Class Market
                                 strSql &= "order by acc.summary_acc_nvdr desc "
                                 strSql &= "limit 1;"
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtNvdrBuy As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                     If (dtNvdrBuy IsNot Nothing AndAlso dtNvdrBuy.Rows.Count > 0) Then
                                         For Each drNvdrBuy As DataRow In dtNvdrBuy.Rows
@@ -1394,7 +1394,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                 debugstring.AppendLine()
 
                                 'nvdr net sell
@@ -1404,8 +1404,8 @@ Public Class Market
                                 strSql &= "order by acc.summary_acc_nvdr asc "
                                 strSql &= "limit 1;"
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtNvdrSell As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                     If (dtNvdrSell IsNot Nothing AndAlso dtNvdrSell.Rows.Count > 0) Then
                                         For Each drNvdrSell As DataRow In dtNvdrSell.Rows
@@ -1452,7 +1452,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                 debugstring.AppendLine()
 
                                 'percent compare volume ranking
@@ -1481,8 +1481,8 @@ Public Class Market
                                     End If
                                 End If
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtPcmpr As DataTable = connPRS.ExecuteToDataTable(_biz.strDB_PRS_NAME, strSql)
                                     If (dtPcmpr IsNot Nothing AndAlso dtPcmpr.Rows.Count > 0) Then
                                         For Each drPcmpr As DataRow In dtPcmpr.Rows
@@ -1526,7 +1526,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_PRS_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_PRS_NAME, strSql))
                                 debugstring.AppendLine()
 
                                 If (result.data.ranking_data Is Nothing) Then
@@ -1544,8 +1544,8 @@ Public Class Market
                                 strSql &= "from ref_3i "
                                 strSql &= "order by marketstatus asc;"
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtMarketStatusTfex As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                     If (dtMarketStatusTfex IsNot Nothing AndAlso dtMarketStatusTfex.Rows.Count > 0) Then
                                         For Each drMarketStatusTfex As DataRow In dtMarketStatusTfex.Rows
@@ -1567,7 +1567,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                 debugstring.AppendLine()
 
                                 ' Needs at least one ref_3i row. Otherwise marketStatus3i stays
@@ -1584,8 +1584,8 @@ Public Class Market
                                 strSql = "select productid as instrumentclassid, marketstatus "
                                 strSql &= "from sc_3i;"
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtRoundByInstrumentClassId As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                     If (dtRoundByInstrumentClassId IsNot Nothing AndAlso dtRoundByInstrumentClassId.Rows.Count > 0) Then
                                         For Each drRound As DataRow In dtRoundByInstrumentClassId.Rows
@@ -1597,7 +1597,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                 debugstring.AppendLine()
                                 'end get round sc status
 
@@ -1614,8 +1614,8 @@ Public Class Market
                                 strSql &= "from tbl_master_instrumentgrouptype_ref mi "
                                 strSql &= "order by mi.instrumentgrouptype asc;"
                                 strSql = strSql.Trim()
-                                getStatusText = ""
-                                getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                strSqlStartTime = ""
+                                strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                 Using dtListInstrumentclassIdByGroup As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                     If (dtListInstrumentclassIdByGroup IsNot Nothing AndAlso dtListInstrumentclassIdByGroup.Rows.Count > 0) Then
                                         For Each drGroup As DataRow In dtListInstrumentclassIdByGroup.Rows
@@ -1644,7 +1644,7 @@ Public Class Market
                                         Next
                                     End If
                                 End Using
-                                debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                 debugstring.AppendLine()
 
                                 'get instrumentclass by group
@@ -1665,26 +1665,26 @@ Public Class Market
                                     strSql &= "where tmg.instrumentgrouptype='" & getInstrumentClassId & "' "
                                     strSql &= "order by tmg.market_grouptype_id asc;"
                                     strSql = strSql.Trim()
-                                    getStatusText = ""
-                                    getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                    strSqlStartTime = ""
+                                    strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                     Using dtListInstrumentclassIdByGroupId As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                         If (dtListInstrumentclassIdByGroupId IsNot Nothing AndAlso dtListInstrumentclassIdByGroupId.Rows.Count > 0) Then
-                                            For Each drRound2 As DataRow In dtListInstrumentclassIdByGroupId.Rows
+                                            For Each drMarketGroupType As DataRow In dtListInstrumentclassIdByGroupId.Rows
                                                 isSpecial = False
                                                 getRefStatusCode = ""
-                                                If (drRound2("instrumentclassid") IsNot DBNull.Value) Then
-                                                    getInstrumentClassId = CStr(drRound2("instrumentclassid"))
+                                                If (drMarketGroupType("instrumentclassid") IsNot DBNull.Value) Then
+                                                    getInstrumentClassId = CStr(drMarketGroupType("instrumentclassid"))
                                                 End If
-                                                If (drRound2("instrumenttype_name") IsNot DBNull.Value) Then
-                                                    getDataSymbol = CStr(drRound2("instrumenttype_name"))
+                                                If (drMarketGroupType("instrumenttype_name") IsNot DBNull.Value) Then
+                                                    getDataSymbol = CStr(drMarketGroupType("instrumenttype_name"))
                                                     strSymbolTitle = getDataSymbol
                                                 End If
-                                                If (drRound2("ref_market_status") IsNot DBNull.Value) Then
-                                                    getRefStatusCode = CStr(drRound2("ref_market_status"))
+                                                If (drMarketGroupType("ref_market_status") IsNot DBNull.Value) Then
+                                                    getRefStatusCode = CStr(drMarketGroupType("ref_market_status"))
                                                 End If
                                                 ' Only "Y", after trim and uppercase, marks the item
                                                 ' as special.
-                                                If (drRound2("is_special") IsNot DBNull.Value AndAlso drRound2("is_special").ToString().Trim().ToUpper() = "Y") Then
+                                                If (drMarketGroupType("is_special") IsNot DBNull.Value AndAlso drMarketGroupType("is_special").ToString().Trim().ToUpper() = "Y") Then
                                                     isSpecial = True
                                                 End If
                                                 'get roundsc
@@ -1761,8 +1761,8 @@ Public Class Market
                                                     strSql &= "limit 2;"
                                                 End If
                                                 strSql = strSql.Trim()
-                                                getSymbolStatusText = ""
-                                                getSymbolStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                strSymbolSqlStartTime = ""
+                                                strSymbolSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                 Using dtdefaultSymbol As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                                     If (dtdefaultSymbol IsNot Nothing AndAlso dtdefaultSymbol.Rows.Count > 0) Then
                                                         For Each drDefaultSymbol As DataRow In dtdefaultSymbol.Rows
@@ -1779,28 +1779,28 @@ Public Class Market
                                                         Next
                                                     End If
                                                 End Using
-                                                debugstring.Append(_biz.SQL_Log(getSymbolStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                                debugstring.Append(_biz.SQL_Log(strSymbolSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                                 debugstring.AppendLine()
                                                 'end get loop symbol
 
                                                 strSql = "select tsm.sub_market_grouptype_id, tsm.sub_market_grouptype_name, tsm.ref_market_status "
                                                 strSql &= "from tbl_trans_sub_market_grouptype_ref tsm "
-                                                strSql &= "where tsm.market_grouptype_id='" & drRound2("market_grouptype_id") & "' "
+                                                strSql &= "where tsm.market_grouptype_id='" & drMarketGroupType("market_grouptype_id") & "' "
                                                 strSql &= "order by tsm.sub_market_grouptype_id asc;"
                                                 strSql = strSql.Trim()
-                                                getSymbolStatusText = ""
-                                                getSymbolStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                                strSymbolSqlStartTime = ""
+                                                strSymbolSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                                 Using dtListInstrumentclassIdBySubGroupId As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                                     If (dtListInstrumentclassIdBySubGroupId IsNot Nothing AndAlso dtListInstrumentclassIdBySubGroupId.Rows.Count > 0) Then
-                                                        For Each drRound3 As DataRow In dtListInstrumentclassIdBySubGroupId.Rows
+                                                        For Each drSubMarketGroupType As DataRow In dtListInstrumentclassIdBySubGroupId.Rows
                                                             Dim tfexSymbol As New Data_TFEXList.GetMarketDataTfexListSymbolItem
                                                             With tfexSymbol
-                                                                If (drRound3("sub_market_grouptype_id") IsNot DBNull.Value) Then
-                                                                    getInstrumentClassId = CStr(drRound3("sub_market_grouptype_id"))
+                                                                If (drSubMarketGroupType("sub_market_grouptype_id") IsNot DBNull.Value) Then
+                                                                    getInstrumentClassId = CStr(drSubMarketGroupType("sub_market_grouptype_id"))
                                                                 End If
-                                                                If (drRound3("sub_market_grouptype_name") IsNot DBNull.Value) Then
-                                                                    getDataSymbol = CStr(drRound3("sub_market_grouptype_name"))
-                                                                    strSymbolTitle = CStr(drRound3("sub_market_grouptype_name"))
+                                                                If (drSubMarketGroupType("sub_market_grouptype_name") IsNot DBNull.Value) Then
+                                                                    getDataSymbol = CStr(drSubMarketGroupType("sub_market_grouptype_name"))
+                                                                    strSymbolTitle = CStr(drSubMarketGroupType("sub_market_grouptype_name"))
                                                                 End If
 
                                                                 'fixed options symbol
@@ -1819,8 +1819,8 @@ Public Class Market
                                                                 .symbol = getDataSymbol
                                                                 .title = strSymbolTitle
 
-                                                                If (drRound3("ref_market_status") IsNot DBNull.Value) Then
-                                                                    .ref_status_code = CStr(drRound3("ref_market_status"))
+                                                                If (drSubMarketGroupType("ref_market_status") IsNot DBNull.Value) Then
+                                                                    .ref_status_code = CStr(drSubMarketGroupType("ref_market_status"))
                                                                 End If
                                                             End With
                                                             If (addTfexForDic.symbols Is Nothing) Then
@@ -1830,13 +1830,13 @@ Public Class Market
                                                         Next
                                                     End If
                                                 End Using
-                                                debugstring.Append(_biz.SQL_Log(getSymbolStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                                debugstring.Append(_biz.SQL_Log(strSymbolSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                                 debugstring.AppendLine()
                                                 'end add level3 symbol
                                             Next
                                         End If
                                     End Using
-                                    debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                    debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                     debugstring.AppendLine()
                                     'end get instrumentclass by group
 
@@ -1870,8 +1870,8 @@ Public Class Market
                                         strSql &= "from le_3s l left join ts_3n t on (l.symbol=t.symbol) left join su_3m s on (l.symbol=s.symbol) "
                                         strSql &= "where l.symbol in(" & getTodaySymbols & ") and unix_timestamp(date_format(concat(mid(s.lasttradingdate,5,4),'-',mid(s.lasttradingdate,3,2),'-',mid(s.lasttradingdate,1,2)),'%Y-%m-%d'))>=unix_timestamp(curdate());"
                                         strSql = strSql.Trim()
-                                        getStatusText = ""
-                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                        strSqlStartTime = ""
+                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                         Using dtSymbolFortfex As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                             If (dtSymbolFortfex IsNot Nothing AndAlso dtSymbolFortfex.Rows.Count > 0) Then
                                                 For Each drSymbolTfex As DataRow In dtSymbolFortfex.Rows
@@ -1940,7 +1940,7 @@ Public Class Market
                                                 Next
                                             End If
                                         End Using
-                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                         debugstring.AppendLine()
                                     End If
 
@@ -2014,7 +2014,7 @@ Public Class Market
                                     If (instrumentclassIdList <> "") Then
                                         ' Same trailing-comma removal as for the symbol list,
                                         ' giving "'A', 'B'".
-                                        instrumentclassIdList = "" & Trim(instrumentclassIdList.Substring(0, instrumentclassIdList.Length - 1))
+                                        instrumentclassIdList = Trim(instrumentclassIdList.Substring(0, instrumentclassIdList.Length - 1))
                                         ' Limits open interest to rows from the day of the newest
                                         ' oi_37 timestamp. Example: a newest stamp at 16:45 on a
                                         ' given day keeps rows from 00:00:00 of that day. With
@@ -2024,8 +2024,8 @@ Public Class Market
                                             strSql = "select max(timestamp)as timestamp "
                                             strSql &= "from oi_37;"
                                             strSql = strSql.Trim()
-                                            getStatusText = ""
-                                            getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                            strSqlStartTime = ""
+                                            strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                             Using dtLatestDateTimeFromNewTfex As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                                 If (dtLatestDateTimeFromNewTfex IsNot Nothing AndAlso dtLatestDateTimeFromNewTfex.Rows.Count > 0) Then
                                                     For Each drLatestOI As DataRow In dtLatestDateTimeFromNewTfex.Rows
@@ -2036,7 +2036,7 @@ Public Class Market
                                                     Next
                                                 End If
                                             End Using
-                                            debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                            debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                             debugstring.AppendLine()
                                         End If
 
@@ -2044,8 +2044,8 @@ Public Class Market
                                         strSql &= "from oi_37 "
                                         strSql &= "where instrumentclassid in(" & instrumentclassIdList & ")" & strOpenInterestCond & ";"
                                         strSql = strSql.Trim()
-                                        getStatusText = ""
-                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                        strSqlStartTime = ""
+                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                         Using dtOpenInterestfromNewTfex As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                             If (dtOpenInterestfromNewTfex IsNot Nothing AndAlso dtOpenInterestfromNewTfex.Rows.Count > 0) Then
                                                 For Each drOpenInterest As DataRow In dtOpenInterestfromNewTfex.Rows
@@ -2061,7 +2061,7 @@ Public Class Market
                                                 Next
                                             End If
                                         End Using
-                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                         debugstring.AppendLine()
 
                                         'Select for deal and volume trade
@@ -2069,8 +2069,8 @@ Public Class Market
                                         strSql &= "from ms_38 "
                                         strSql &= "where instrumentclassid in(" & (instrumentclassIdList) & ");"
                                         strSql = strSql.Trim()
-                                        getStatusText = ""
-                                        getStatusText = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+                                        strSqlStartTime = ""
+                                        strSqlStartTime = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
                                         Using dtDealVoloumefromNewTfex As DataTable = connTfex.ExecuteToDataTable(_biz.strDB_TFEX_NAME, strSql)
                                             If (dtDealVoloumefromNewTfex IsNot Nothing AndAlso dtDealVoloumefromNewTfex.Rows.Count > 0) Then
                                                 For Each drDealVolume As DataRow In dtDealVoloumefromNewTfex.Rows
@@ -2090,7 +2090,7 @@ Public Class Market
                                                 Next
                                             End If
                                         End Using
-                                        debugstring.Append(_biz.SQL_Log(getStatusText, _biz.strDB_TFEX_NAME, strSql))
+                                        debugstring.Append(_biz.SQL_Log(strSqlStartTime, _biz.strDB_TFEX_NAME, strSql))
                                         debugstring.AppendLine()
                                         'End Select for volume and deal trade
                                     End If
@@ -2158,17 +2158,16 @@ Public Class Market
             End Try
 
             result.end_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
-            xmlResult = JsonConvert.SerializeObject(result)
-            Dim dtNow As DateTime = Now
-            Dim strEndDebugTime As String = dtNow.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
+            jsonResult = JsonConvert.SerializeObject(result)
+            Dim strEndDebugTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff", oGlobalCulture)
             ' Measured from text stamps with millisecond precision, so the logged duration is
             ' finer than the result's duration property.
-            Dim tsDebug As TimeSpan = CType(CType(strEndDebugTime, Date) - CType(strDebugTime, Date), TimeSpan)
+            Dim tsDebug As TimeSpan = CType(strEndDebugTime, Date) - CType(strDebugTime, Date)
             Dim dblDebugMS As Double = tsDebug.TotalMilliseconds
             debugstring.Append("FullMethodDurations: " & CType(dblDebugMS, String) & "ms")
             debugstring.AppendLine()
             _biz.WriteDebugLog(debugstring.ToString().Trim(), dblDebugMS)
-            GetMarketData = xmlResult
+            GetMarketData = jsonResult
         End Function
 
         ''' <summary>
