@@ -96,14 +96,14 @@ Public Class EncryptDecryptRequestData
 
         strVector = ""
 
-        Dim arrayBytesCipherText() As Byte
+        Dim arrayBytesPlainText() As Byte
         Dim oGetedCipherTextByteArray() As Byte
 
 
         Dim iNumLen_oPwd As Integer
         Dim numLenOfIvBytes As Integer
 
-        arrayBytesCipherText = Nothing
+        arrayBytesPlainText = Nothing
         oGetedCipherTextByteArray = Nothing
 
         iNumLen_oPwd = 0
@@ -149,12 +149,12 @@ Public Class EncryptDecryptRequestData
 
                 'Start encryption process
                 'Convert string into byte array
-                arrayBytesCipherText = oEncoding.GetBytes(strInPutText)
+                arrayBytesPlainText = oEncoding.GetBytes(strInPutText)
 
 
                 '// transform string into encrypted byte array
                 Using oTransform As ICryptoTransform = oRcipher.CreateEncryptor()
-                    oGetedCipherTextByteArray = oTransform.TransformFinalBlock(arrayBytesCipherText, 0, arrayBytesCipherText.Length)
+                    oGetedCipherTextByteArray = oTransform.TransformFinalBlock(arrayBytesPlainText, 0, arrayBytesPlainText.Length)
                 End Using
 
                 '// get Base64 string from encrypted byte array
@@ -171,8 +171,8 @@ Public Class EncryptDecryptRequestData
     End Function
     Function Decrypt(ByVal strInPutText As String) As String
 
-        Dim strCipherText As String
-        strCipherText = ""
+        Dim strPlainText As String
+        strPlainText = ""
         Dim strVector As String
 
         strVector = ""  'IV string
@@ -241,7 +241,7 @@ Public Class EncryptDecryptRequestData
 
 
 
-                strCipherText = oEncoding.GetString(oByteArrayTxtDesC)
+                strPlainText = oEncoding.GetString(oByteArrayTxtDesC)
 
                 'End decryption process, release resource back to OS
                 oRcipher.Dispose()
@@ -253,7 +253,7 @@ Public Class EncryptDecryptRequestData
             Throw New Exception(System.Reflection.MethodInfo.GetCurrentMethod().ToString() & " : " & ex.Message)
         End Try
 
-        Decrypt = strCipherText
+        Decrypt = strPlainText
 
     End Function
 

@@ -228,7 +228,7 @@ Public Class Template
             Dim dtStandardTemplate As New DataTable
             Dim dictGroupTemplate As New Dictionary(Of String, GetAllNewTemplateResultItem_GT)
             Dim objDBT As New DataRowTemplate
-            Dim dtPassword As New Dictionary(Of String, String)
+            Dim dictCustomHotkeys As New Dictionary(Of String, String)
             Dim bIsTrade As Boolean = True
 
             Try
@@ -257,11 +257,11 @@ Public Class Template
                         If dtCustomStdTemplate IsNot Nothing Then
                             If dtCustomStdTemplate.Rows.Count > 0 Then
                                 For Each dww As DataRow In dtCustomStdTemplate.Rows
-                                    Dim Templatex = ReplaceSpecialCharTemplate(CheckArrayFromDatabase(dww, "sName"), eReplaceSpecialCharTemplate.fromDB)
-                                    If dtPassword Is Nothing Then
-                                        dtPassword = New Dictionary(Of String, String)
+                                    Dim templateName = ReplaceSpecialCharTemplate(CheckArrayFromDatabase(dww, "sName"), eReplaceSpecialCharTemplate.fromDB)
+                                    If dictCustomHotkeys Is Nothing Then
+                                        dictCustomHotkeys = New Dictionary(Of String, String)
                                     End If
-                                    dtPassword.Add(Templatex, dww("sHotkeys").ToString)
+                                    dictCustomHotkeys.Add(templateName, dww("sHotkeys").ToString)
                                 Next
                             End If
                         End If
@@ -296,8 +296,8 @@ Public Class Template
                                             .sDescription = drx("sDescription")
                                         End If
 
-                                        If dtPassword.ContainsKey(sName) = True Then
-                                            .sHotkeys = dtPassword.Item(sName)
+                                        If dictCustomHotkeys.ContainsKey(sName) = True Then
+                                            .sHotkeys = dictCustomHotkeys.Item(sName)
                                         Else
                                             .sHotkeys = drx("sHotkeys").ToString
                                         End If
@@ -396,10 +396,10 @@ Public Class Template
 
                     strQuery = sbSQL.ToString.Trim
 
-                    Using dtGroupTemplate As DataTable = db.ExecuteToDataTable(objDBT.sDatabase, strQuery)
-                        If dtGroupTemplate IsNot Nothing Then
-                            If dtGroupTemplate.Rows.Count > 0 Then
-                                For Each dr As DataRow In dtGroupTemplate.Rows
+                    Using dtFavoriteTemplate As DataTable = db.ExecuteToDataTable(objDBT.sDatabase, strQuery)
+                        If dtFavoriteTemplate IsNot Nothing Then
+                            If dtFavoriteTemplate.Rows.Count > 0 Then
+                                For Each dr As DataRow In dtFavoriteTemplate.Rows
                                     If dr("sFavoriteCustomTemplateNames").ToString <> "" Then
                                         objResult.data.favoritecustom = dr("sFavoriteCustomTemplateNames").ToString().Split(",")
                                     End If
@@ -779,7 +779,7 @@ Exit_Function:
             Try
 
                 If Not sUserId = "" Then
-                    dboId = sUserId.Split("-")(0).ToString
+                    dboId = sUserId.Split("-")(0)
                     dict = HttpContext.Current.Cache(sKEY)
                     If (dict Is Nothing) Then
                         Using dbmaster As New MySQLConnector(_biz.strDB_TEMPLATE_USERNAME, _biz.strDB_TEMPLATE_PASSWORD, _biz.strDB_TEMPLATE_IP)

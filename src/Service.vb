@@ -307,7 +307,7 @@ Public Class Service
                             Dim strRankType As String = ""
                             If (arrStr.Length - 1) >= 15 Then
                                 intpagenation = CType(arrStr(14), Integer)
-                                strRankType = CType(arrStr(15), String)
+                                strRankType = arrStr(15)
                             End If
 
                             Dim intPage As Integer = 3
@@ -324,7 +324,7 @@ Public Class Service
 
                             Dim strRankType As String = ""
                             If (arrStr.Length - 1) >= 15 Then
-                                strRankType = CType(arrStr(15), String)
+                                strRankType = arrStr(15)
                             End If
 
                             Dim intPage As Integer = 3

@@ -103,7 +103,7 @@ Public Class clsEncryption
 
     Private Shared Function MD5Decrypt(ByVal toDecrypt As String, ByVal key As String, ByVal useHashing As Boolean) As String
         Dim keyArray() As Byte
-        Dim toEncryptArray() As Byte = Convert.FromBase64String(toDecrypt)
+        Dim toDecryptArray() As Byte = Convert.FromBase64String(toDecrypt)
         'if hashing was used get hashcode regards to your key
         If useHashing Then
             'create an instance of MD5CryptoServiceProvider which will be used to compute the HashKey given a string (your key)
@@ -121,7 +121,7 @@ Public Class clsEncryption
         tdes.Padding = System.Security.Cryptography.PaddingMode.PKCS7
         'create a ICryptoTransform that can be used to decrypt our recently encrypted data
         Dim cTransform As ICryptoTransform = tdes.CreateDecryptor()
-        Dim resultArray() As Byte = cTransform.TransformFinalBlock(toEncryptArray, 0, toEncryptArray.Length)
+        Dim resultArray() As Byte = cTransform.TransformFinalBlock(toDecryptArray, 0, toDecryptArray.Length)
         'return the Clear decrypted TEXT
         Return UTF8Encoding.UTF8.GetString(resultArray)
     End Function
