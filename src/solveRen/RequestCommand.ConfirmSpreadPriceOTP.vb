@@ -480,9 +480,9 @@ EndProcess:
                                     Dim oParamReq As New GetBrokerTradeURLParam
                                     Dim oResultURL As New GetBrokerTradeURLResult
 
-                                    Dim response3 As RestSharp.RestResponse = Nothing
-                                    Dim request3 As New RestSharp.RestRequest(RestSharp.Method.POST)
-                                    Dim client3 As RestSharp.RestClient = Nothing
+                                    Dim responseURL As RestSharp.RestResponse = Nothing
+                                    Dim requestURL As New RestSharp.RestRequest(RestSharp.Method.POST)
+                                    Dim clientURL As RestSharp.RestClient = Nothing
 
                                     With oParamReq
                                         If pObj.broker_id = "98" Then
@@ -498,12 +498,12 @@ EndProcess:
                                         .Version = pObj.client_version
                                     End With
 
-                                    client3 = New RestSharp.RestClient(_biz.TradeAPICenterURL)
-                                    request3.AddJsonBody(oParamReq)
-                                    response3 = client3.Execute(request3)
+                                    clientURL = New RestSharp.RestClient(_biz.TradeAPICenterURL)
+                                    requestURL.AddJsonBody(oParamReq)
+                                    responseURL = clientURL.Execute(requestURL)
 
-                                    If response3.IsSuccessful Then
-                                        oResultURL = JsonConvert.DeserializeObject(Of GetBrokerTradeURLResult)(response3.Content)
+                                    If responseURL.IsSuccessful Then
+                                        oResultURL = JsonConvert.DeserializeObject(Of GetBrokerTradeURLResult)(responseURL.Content)
                                         If oResultURL.Results.Code = 0 Then
                                             url_api = oResultURL.BrokerInfo.Url
                                         Else
@@ -511,7 +511,7 @@ EndProcess:
                                             GoTo EndProcess
                                         End If
                                     Else
-                                        result.msg = response3.ErrorMessage
+                                        result.msg = responseURL.ErrorMessage
                                         GoTo EndProcess
                                     End If
                                 Else
